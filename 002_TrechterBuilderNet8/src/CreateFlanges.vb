@@ -142,7 +142,7 @@ Public Class CreateFlanges
                 'Add the hole pattern
                 Dim oDerivedEdges As New List(Of Edge)
                 oDerivedEdges.AddRange(FlangeItems(i).GetDerivedEdges())
-                Dim dblOffset As Double = Math.Abs(CDbl(FlangeItems(i).GetFlangeLength())) - ThicknessTable.GetGatAfstandFlens
+                Dim dblOffset As Double = Math.Abs(CDbl(FlangeItems(i).GetFlangeLength())) - Globals.ThicknessTable.GetGatAfstandFlens
                 Dim objCol As ObjectCollection = oApp.TransientObjects.CreateObjectCollection
                 Dim IsSlot As Boolean = False
 
@@ -171,7 +171,7 @@ Public Class CreateFlanges
                     objCol.Add(Plane)
 
                     'Make Offset
-                    Dim dblGatFlensAfstand As Double = CDbl(FlangeItems(i).GetFlangeLength()) - CDbl(ThicknessTable.GetGatAfstandFlens())
+                    Dim dblGatFlensAfstand As Double = CDbl(FlangeItems(i).GetFlangeLength()) - CDbl(Globals.ThicknessTable.GetGatAfstandFlens())
                     Dim Entities As SketchEntitiesEnumerator = sk.OffsetSketchEntitiesUsingDistance(objCol, dblGatFlensAfstand, True, False, True)
                     Dim Offset As SketchLine = Entities.Item(1)
 
@@ -231,7 +231,7 @@ Public Class CreateFlanges
                         HoleNext.ScaleBy(1.5)
                         Dim HolePt2 As Point2d = oTG.CreatePoint2d(HolePt.X + HoleNext.X, HolePt.Y + HoleNext.Y)
 
-                        Dim slotline As SketchEntitiesEnumerator = sk.AddStraightSlotBySlotCenter(HolePt, HolePt2, ThicknessTable.GetGatDia)
+                        Dim slotline As SketchEntitiesEnumerator = sk.AddStraightSlotBySlotCenter(HolePt, HolePt2, Globals.ThicknessTable.GetGatDia)
 
                         geoConstraints.AddCoincident(HoleSketchPointFirst, slotline.Item(6))
 

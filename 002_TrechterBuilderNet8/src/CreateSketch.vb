@@ -97,7 +97,7 @@ Public Class CreateSketch
 
             oObjectColl1.Clear()
             oObjectColl1.Add(ProjectedEntities(i))
-            Dim ThicknessDistance As Double = CDbl(oFlangeItems(AttribTag).GetFlangeLength) - ThicknessTable.GetGatAfstandFlens
+            Dim ThicknessDistance As Double = CDbl(oFlangeItems(AttribTag).GetFlangeLength) - Globals.ThicknessTable.GetGatAfstandFlens
 
             oLines = oSketch.OffsetSketchEntitiesUsingDistance(oObjectColl1, ThicknessDistance, True, False, True) '<< length of line
             Dim oProjectedLine As SketchLine = ProjectedEntities(i)
@@ -308,7 +308,7 @@ Public Class CreateSketch
             oDim = oFlanges(i).GetCenterLineDimension
             If oDim Is Nothing Then Continue For
             If oFlanges(i).GetFlangeAngle = 0 Then
-                oDim.Parameter.Value = CDbl(oFlanges(i).GetFlangeLength) - ThicknessTable.GetGatAfstandFlens
+                oDim.Parameter.Value = CDbl(oFlanges(i).GetFlangeLength) - Globals.ThicknessTable.GetGatAfstandFlens
             Else
                 oDim.Parameter.Value = 0
             End If

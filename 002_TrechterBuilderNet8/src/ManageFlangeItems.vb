@@ -191,7 +191,7 @@ Public Class ManageFlangeItems
     ''' 0.3/0.577 = 3.48.
     ''' </summary>
     Public Shared Function GetFlangeLength(dblAngle As Double) As Double
-        Dim dblLength As Double = ThicknessTable.GetFlensbreedte
+        Dim dblLength As Double = Globals.ThicknessTable.GetFlensbreedte
         dblLength = dblLength / Math.Sin(dblAngle * Math.PI / 180)
         If dblAngle > 0 And dblAngle < 90 Then
             dblLength = dblLength - dblThickness / Math.Tan(dblAngle * Math.PI / 180)
@@ -201,7 +201,7 @@ Public Class ManageFlangeItems
         ' plain width. At 180 the sine of the rounded pi is tiny but not zero, so the cap gives
         ' 10.
         If Double.IsInfinity(dblLength) Then
-            dblLength = ThicknessTable.GetFlensbreedte
+            dblLength = Globals.ThicknessTable.GetFlensbreedte
         ElseIf dblLength > 10 Then
             dblLength = 10
         End If

@@ -85,7 +85,7 @@ Public Class PlateFinish
             oEdgeCollection.Add(CornerRoundEdges(j))
         Next
 
-        CornRDef = oSheetFeatures.CornerRoundFeatures.CreateCornerRoundDefinition(oEdgeCollection, ThicknessTable.GetAfronding)
+        CornRDef = oSheetFeatures.CornerRoundFeatures.CreateCornerRoundDefinition(oEdgeCollection, Globals.ThicknessTable.GetAfronding)
 
         For k As Integer = 0 To PlateItems.Count - 1
             Dim oPlateItem As PlateItem = PlateItems(k)
@@ -145,7 +145,7 @@ Public Class PlateFinish
 
             ' Above the default radius the edge joins the default set; between 0.1 and the default
             ' it gets its own set with the computed radius; at 0.1 or less it is not rounded.
-            If dblAfronding > ThicknessTable.GetAfronding Then
+            If dblAfronding > Globals.ThicknessTable.GetAfronding Then
 
                 oEdges.Add(edge)
             ElseIf dblAfronding > 0.1 Then

@@ -343,8 +343,8 @@ Public Class TrechterMain
     ''' </summary>
     Sub OnCancel()
         UserCancel = True
-        progressbar.Message = "Gebruiker heeft op cancel gedrukt, laatste onderdeel wordt afgerond"
-        progressbar.UpdateProgress()
+        Globals.progressbar.Message = "Gebruiker heeft op cancel gedrukt, laatste onderdeel wordt afgerond"
+        Globals.progressbar.UpdateProgress()
     End Sub
 
     Sub CleanupPart()
