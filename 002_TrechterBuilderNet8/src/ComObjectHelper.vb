@@ -59,7 +59,7 @@ Public Class ComObjectHelper
     End Sub
 
     <DllImport("oleaut32.dll")>
-    Private Shared Function GetActiveObject(<MarshalAs(UnmanagedType.LPStruct)> rclsid As Guid, pvReserved As IntPtr, <MarshalAs(UnmanagedType.IUnknown)> ByRef ppunk As Object) As Integer
+    Private Shared Function GetActiveObject(<MarshalAs(UnmanagedType.LPStruct)> rclsid As Guid, pvReserved As IntPtr, <MarshalAs(UnmanagedType.IUnknown), Out> ByRef ppunk As Object) As Integer
     End Function
 
     ''' <summary>

@@ -61,7 +61,7 @@ namespace Inventor
         public event Action OnCancel;
         public event Action Updated;
         public void UpdateProgress() { Step++; Updated?.Invoke(); }
-        public void Close() => Closed = true;
+        public void Close() { Closed = true; Updated?.Invoke(); }
         /// <summary>What the host's Cancel button does.</summary>
         public void Cancel() => OnCancel?.Invoke();
     }
@@ -152,9 +152,14 @@ namespace Inventor
         {
             ComponentDefinition = new SheetMetalComponentDefinition(app, this);
         }
+        internal PartDocument(Application app, DocumentTypeEnum type, string subType) : base(app, type, subType) { }
     }
 
-    public class AssemblyDocument : Document
+    /// <summary>
+    /// The host's document objects answer to each document interface, so an assembly may be held
+    /// where a part is expected; DocumentType tells them apart.
+    /// </summary>
+    public class AssemblyDocument : PartDocument
     {
         internal AssemblyDocument(Application app) : base(app, DocumentTypeEnum.kAssemblyDocumentObject, "{Assembly}")
         {
