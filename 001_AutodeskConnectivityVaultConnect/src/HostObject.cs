@@ -1,4 +1,3 @@
-using Autodesk.Connectivity.WebServices;
 using Autodesk.Connectivity.WebServicesTools;
 using Autodesk.DataManagement.Client.Framework.Forms;
 using CefSharp;
@@ -101,7 +100,7 @@ namespace Autodesk.Connectivity.VaultConnect
                         case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.OutOfTrial:
                             // Out of trial means NotEntitled for a subscriber and NoSubscription
                             // otherwise.
-                            m_entitlementStatus = LicenseManager.Instance.IsSubscriber() ? EntitlementStatus.NotEntitled : EntitlementStatus.NoSubscription;
+                            m_entitlementStatus = LicenseManager.Instance.IsSubscriber() ? EntitlementStatus.NotAssignedAccess : EntitlementStatus.NonSubscriber;
                             break;
                         case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.Unavailable:
                             m_hostControl.ReloadSharedViews(false);
@@ -121,7 +120,7 @@ namespace Autodesk.Connectivity.VaultConnect
                 else
                 {
                     // With the check disabled, any subscriber counts as entitled.
-                    m_entitlementStatus = LicenseManager.Instance.IsSubscriber() ? EntitlementStatus.Entitled : EntitlementStatus.NoSubscription;
+                    m_entitlementStatus = LicenseManager.Instance.IsSubscriber() ? EntitlementStatus.Entitled : EntitlementStatus.NonSubscriber;
                 }
 
                 callback.ExecuteAsync((int)m_entitlementStatus);

@@ -1,5 +1,4 @@
 using Autodesk.Connectivity.IDServicesWrapper;
-using Autodesk.Connectivity.WebServices;
 using Autodesk.Connectivity.WebServicesTools;
 using Autodesk.DataManagement.Client.Framework.Forms;
 using Autodesk.DataManagement.Client.Framework.Forms.SkinUtils;
