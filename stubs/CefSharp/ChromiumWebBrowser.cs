@@ -10,7 +10,6 @@ using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Text.RegularExpressions;
 using System.Threading;
-using System.Threading.Tasks;
 using System.Windows.Forms;
 
 namespace CefSharp.WinForms
@@ -38,10 +37,13 @@ namespace CefSharp.WinForms
             IsBrowserInitialized = true;
             IsPageLoaded = false;
             var id = Interlocked.Increment(ref navigation);
-            Task.Run(() => Navigate(url, id));
+            Run(() => Navigate(url, id));
         }
 
         public void Reload() => Load(Address);
+
+        /// <summary>The browser works on threads of its own, as the real one does.</summary>
+        static void Run(ThreadStart work) => new Thread(work) { IsBackground = true }.Start();
 
         void Navigate(string url, int id)
         {
@@ -116,7 +118,7 @@ namespace CefSharp.WinForms
             if (!m.Success) return;
             var args = Regex.Matches(m.Groups[2].Value, @"'((?:[^'\\]|\\.)*)'").Cast<Match>()
                 .Select(a => Regex.Replace(a.Groups[1].Value, @"\\(.)", "$1")).ToArray();
-            if (m.Groups[1].Value == "startUpload" && args.Length == 5) Task.Run(() => Upload(args[0], args[4]));
+            if (m.Groups[1].Value == "startUpload" && args.Length == 5) Run(() => Upload(args[0], args[4]));
             else if (m.Groups[1].Value == "cancelUpload" && args.Length == 1) cancelled.Set(args[0]);
         }
 
