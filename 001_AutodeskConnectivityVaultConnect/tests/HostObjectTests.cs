@@ -30,7 +30,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             loads = 0;
         }
 
-        public void Dispose() { sso.FailLogIn = false; server.Dispose(); }
+        public void Dispose() { sso.FailLogIn = false; server.Dispose(); DisposePanels(); }
 
         [Fact]
         public void SignInAnswersAfterSigningInThenAtOnce()

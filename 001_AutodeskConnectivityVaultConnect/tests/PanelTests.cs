@@ -9,8 +9,10 @@ using static Autodesk.Connectivity.VaultConnect.Tests.Support;
 
 namespace Autodesk.Connectivity.VaultConnect.Tests
 {
-    public class PanelTests
+    public class PanelTests : IDisposable
     {
+        public void Dispose() => DisposePanels();
+
         [Fact]
         public void PanelLoadsItsAddressWithLanguageSchemeAndProduct()
         {
@@ -52,7 +54,9 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
                     if (address != null) SetSetting("SharedViewsURI", address);
                     var control = Panel(new ShareViewProxy(IntPtr.Zero));
                     Pump(() => ErrorBrowser(control) != null);
-                    return ErrorBrowser(control).Address;
+                    var error = ErrorBrowser(control).Address;
+                    DisposePanels();
+                    return error;
                 }
             }
             Assert.EndsWith("err=ServiceNotAvailable", ErrorAfterLoad(null, 503));

@@ -55,11 +55,21 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             }
         }
 
+        static readonly List<Control> panels = new List<Control>();
+
         public static SharedViewsActivityControl Panel(ShareViewProxy proxy)
         {
             var control = (SharedViewsActivityControl)proxy.GetSharedViewsControl();
             var handle = control.Handle;
+            panels.Add(control);
             return control;
+        }
+
+        /// <summary>Closes the panels a test made, as the client does when it closes.</summary>
+        public static void DisposePanels()
+        {
+            panels.ForEach(p => p.Dispose());
+            panels.Clear();
         }
 
         public static ChromiumWebBrowser ErrorBrowser(SharedViewsActivityControl control) =>

@@ -33,6 +33,7 @@ namespace CefSharp.WinForms
 
         public void Load(string url)
         {
+            if (IsDisposed) return;
             Address = url;
             IsBrowserInitialized = true;
             IsPageLoaded = false;
