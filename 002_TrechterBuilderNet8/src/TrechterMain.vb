@@ -151,10 +151,13 @@ Public Class TrechterMain
         ' One assembly per run. Every plate of this run is placed in it.
         AssyDoc = oApp.Documents.Add(Inventor.DocumentTypeEnum.kAssemblyDocumentObject, oApp.DesignProjectManager.ActiveDesignProject.TemplatesPath & "\Standard.iam", True)
 
+        Globals.progressbar = oApp.CreateProgressBar(False, osbo.Faces.Count, "TrechterBuilder", True)
+        AddHandler Globals.progressbar.OnCancel, AddressOf OnCancel
         For item = 1 To osbo.Faces.Count
             ' Cancel is only checked here, between faces, so the part in progress is still
             ' finished and placed.
-            If UserCancel Then Exit Sub
+            If UserCancel Then Exit For
+            Globals.progressbar.UpdateProgress()
             ' The range matches the Number labels, which equal the enumeration index given at
             ' load.
             If item >= startitem And item <= enditem Then
@@ -263,6 +266,7 @@ Public Class TrechterMain
                 oApp.ActiveView.Fit(True)
             End If
         Next
+        Globals.progressbar.Close()
     End Sub
 
     ''' <summary>
