@@ -62,4 +62,108 @@ Public Class BuildTests
         Assert.Equal("Gebruiker heeft op cancel gedrukt, laatste onderdeel wordt afgerond", bar.Message)
         Assert.True(bar.Closed)
     End Sub
+
+    Const Hopper As String = "Thickness 0.5" & vbLf & "SheetMetal" & vbLf &
+        "Face -20,-20,50 20,-20,50 20,20,50 -20,20,50" & vbLf &
+        "Face -20,-20,30 20,-20,30 20,-20,50 -20,-20,50" & vbLf &
+        "Face 20,-20,30 20,20,30 20,20,50 20,-20,50" & vbLf &
+        "Face 20,20,30 -20,20,30 -20,20,50 20,20,50" & vbLf &
+        "Face -20,20,30 -20,-20,30 -20,-20,50 -20,20,50" & vbLf &
+        "Face -5,-5,0 5,-5,0 20,-20,30 -20,-20,30" & vbLf &
+        "Face 5,-5,0 5,5,0 20,20,30 20,-20,30" & vbLf &
+        "Face 5,5,0 -5,5,0 -20,20,30 20,20,30" & vbLf &
+        "Face -5,5,0 -5,-5,0 -20,-20,30 -20,20,30" & vbLf &
+        "Face -5,-5,0 -5,5,0 5,5,0 5,-5,0"
+
+    Shared Sub OpenTopAndBottom(body As SurfaceBody)
+        Globals.SetAttribute(body.Faces(1).AttributeSets, "Tag", "open1")
+        Globals.SetAttribute(body.Faces(body.Faces.Count).AttributeSets, "Tag", "open2")
+    End Sub
+
+    Shared Function Parts(app As Inventor.Application) As List(Of SheetMetalFeatures)
+        Return Assembly(app).ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence).Select(Function(o) o.Definition.Features).ToList()
+    End Function
+
+    Shared Function Flanges(features As SheetMetalFeatures) As List(Of FlangeDefinition)
+        Return features.FlangeFeatures.Cast(Of FlangeFeature).Select(Function(f) f.Definition).ToList()
+    End Function
+
+    <Fact>
+    Public Sub FunnelBuildsOnePartPerSideWithFlangesOnItsSlopingEdges()
+        Dim app = Run(Funnel, AddressOf OpenTopAndBottom)
+        Dim skeleton As SurfaceBody = app.Documents(1).ComponentDefinition.SurfaceBodies(1)
+        Dim expected = 180 - Math.Round(Globals.CalculateAngle(skeleton.Faces(2), skeleton.Faces(3)), 2) / 2
+        Assert.Equal(4, Parts(app).Count)
+        For Each features In Parts(app)
+            Assert.Equal(1, features.FaceFeatures.Count)
+            Dim defs = Flanges(features)
+            Assert.Equal(2, defs.Count)
+            For Each d In defs
+                Assert.Equal(Math.Round(expected, 2), d.Angle, 6)
+                Assert.Equal(ManageFlangeItems.GetFlangeLength(Math.Round(expected, 2)), d.Length, 6)
+                Assert.NotEqual(d.Edge.StartVertex.Point.Z, d.Edge.StopVertex.Point.Z, 3)
+            Next
+            Assert.Equal(2, features.HoleFeatures.Count)
+            Assert.Equal(2, features.SketchDrivenPatternFeatures.Count)
+            Assert.Equal(1, features.CornerRoundFeatures.Count)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub JoinedSidesBuildAsOnePartWithoutAFlangeOnTheJoin()
+        Dim app = Run(Funnel, Sub(body)
+                                  OpenTopAndBottom(body)
+                                  Dim join = body.Edges.Cast(Of Edge).Single(Function(e) e.Faces.Cast(Of Face).Contains(body.Faces(2)) AndAlso e.Faces.Cast(Of Face).Contains(body.Faces(3)))
+                                  Globals.SetAttribute(join.AttributeSets, "Tag", "join1")
+                              End Sub)
+        Dim joined = Parts(app).Single(Function(f) f.FaceFeatures.Count = 2)
+        Assert.Equal(3, Parts(app).Count)
+        Assert.Equal(2, Flanges(joined).Count)
+        Assert.Equal({"Plaat 2:0", "Plaat 2:1"}, joined.FaceFeatures.Cast(Of FaceFeature).Select(Function(f) f.Name))
+    End Sub
+
+    <Fact>
+    Public Sub SlotTaggedSidesGetSlotsInTheirFlanges()
+        Dim app = Run(Funnel, Sub(body)
+                                  OpenTopAndBottom(body)
+                                  For i = 2 To 5
+                                      Globals.SetAttribute(body.Faces(i).AttributeSets, "Tag", "top" & i & "_slot")
+                                  Next
+                              End Sub)
+        For Each features In Parts(app)
+            Assert.Equal(0, features.HoleFeatures.Count)
+            Assert.Equal(2, features.ExtrudeFeatures.Count)
+            Assert.Equal(2, features.SketchDrivenPatternFeatures.Count)
+        Next
+    End Sub
+
+    Shared Function HopperFlangesOnLevelEdges(horizontal As Boolean) As List(Of FlangeFeature)
+        Dim app = StartHost(Hopper)
+        OpenTopAndBottom(Part(app))
+        Dim form = OpenBuilder(app)
+        form.CheckBox_Horizontalize.Checked = horizontal
+        form.Button_Start.PerformClick()
+        form.Close()
+        For Each o As ComponentOccurrence In Assembly(app).ComponentDefinition.Occurrences
+            Assert.Equal(0, o.Definition.WorkPoints.Count + o.Definition.UserCoordinateSystems.Count)
+            Assert.Empty(o.Definition.Features.Cast(Of PartFeature).OfType(Of NonParametricBaseFeature))
+        Next
+        Return Assembly(app).ComponentDefinition.Occurrences.Cast(Of ComponentOccurrence).SelectMany(Function(o) o.Definition.Features.FlangeFeatures.Cast(Of FlangeFeature)) _
+            .Where(Function(f) Math.Abs(f.Definition.Edge.StartVertex.Point.Z - f.Definition.Edge.StopVertex.Point.Z) < 0.001).ToList()
+    End Function
+
+    <Fact>
+    Public Sub HorizontalFlangesResetTheFlangesOnLevelEdgesAndLeaveNoHelpers()
+        Dim plain = HopperFlangesOnLevelEdges(False)
+        Dim levelled = HopperFlangesOnLevelEdges(True)
+        Assert.Equal(8, levelled.Count)
+        Assert.All(plain, Sub(f) Assert.NotEqual(90.0, f.Definition.Angle))
+        Dim walls = levelled.Take(4).ToList() ' the walls are faces 2-5, built first
+        For Each f In walls
+            Dim normal(2) As Double
+            f.Faces(1).Evaluator.GetNormal({0.0, 0.0}, normal)
+            Assert.Equal(1.0, Math.Abs(normal(2)), 6)
+        Next
+        Assert.All(levelled.Except(walls), Sub(f) Assert.NotEqual(plain(0).Definition.Angle, f.Definition.Angle))
+    End Sub
 End Class
