@@ -71,4 +71,34 @@ Public Class FlangeRulesTests
         other.SetDerivedStopPoint(New Inventor.Point(1, 2, 4))
         Assert.Equal({edges(1)}, PlateFinish.CollectSeamEdges(main, other))
     End Sub
+
+    <Fact>
+    Public Sub CornerRoundRadiusChoosesTheDefaultSetItsOwnSetOrNone()
+        Dim hinge = "Thickness 0.5" & vbLf & "Face 0,0,0 40,0,0 40,30,0 0,30,0" & vbLf & "Face 60,30,20 60,0,20 40,0,0 40,30,0"
+        Dim app = StartHost(hinge)
+        Globals.oApp = app
+        Dim body = Part(app)
+        Dim tangent = Math.Tan((360 - Globals.CalculateAngle(body.Faces(1), body.Faces(2))) / 2 * Math.PI / 180)
+        Dim edge = body.Faces(1).Edges.Cast(Of Edge).Single(Function(e) e.Faces.Count = 2)
+        Dim main As New FlangeItem(), neighbour As New FlangeItem()
+        main.SetFlangeAngle(90) : main.SetFlangeLength(5)
+        neighbour.SetFlangeAngle(0) : neighbour.SetFlangeLength(1)
+        Dim Round = Function(radius As Double, m As FlangeItem, n As FlangeItem)
+                        Dim d = radius / tangent
+                        Dim far = StartHost(String.Format(Globalization.CultureInfo.InvariantCulture, "Face 39,14,{0} 41,14,{0} 41,16,{0} 39,16,{0}", -d))
+                        n.SetTopFace(Part(far).Faces(1))
+                        m.SetTopFace(Part(far).Faces(1))
+                        Globals.oApp = app
+                        Dim edges As New EdgeCollection()
+                        Dim definition As New CornerRoundDefinition()
+                        PlateFinish.ProcessCornerRound(m, n, edge, edges, definition)
+                        Return Tuple.Create(edges.Count, definition.EdgeSets.Select(Function(x) x.radius).ToArray())
+                    End Function
+        Assert.Equal(Tuple.Create(1, New Double() {}), Round(2, main, neighbour))
+        Dim own = Round(0.5, main, neighbour)
+        Assert.Equal(0, own.Item1)
+        Assert.Equal({0.5}, own.Item2)
+        Assert.Equal(Tuple.Create(0, New Double() {}), Round(0.05, main, neighbour))
+        Assert.Equal(Tuple.Create(0, New Double() {}), Round(2, neighbour, main))
+    End Sub
 End Class
