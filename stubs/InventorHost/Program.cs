@@ -117,8 +117,12 @@ namespace InventorHost
                 var node = documents.Nodes.Add((d == app.ActiveDocument ? "* " : "") + d.DocumentType.ToString().Substring(1).Replace("DocumentObject", "") + " " + d.FullFileName);
                 node.Tag = d;
                 foreach (PartFeature f in d.ComponentDefinition.Features) node.Nodes.Add(f.Name + ": " + f.Values);
-                foreach (ComponentOccurrence o in d.ComponentDefinition.Occurrences) node.Nodes.Add("Occurrence: part with " + o.Definition.Features.Count + " features");
-                node.Expand();
+                foreach (ComponentOccurrence o in d.ComponentDefinition.Occurrences)
+                {
+                    var part = node.Nodes.Add("Occurrence " + (node.Nodes.Count + 1));
+                    foreach (PartFeature f in o.Definition.Features) part.Nodes.Add(f.Name + ": " + f.Values);
+                }
+                node.ExpandAll();
             }
             documents.EndUpdate();
             updating = false;
