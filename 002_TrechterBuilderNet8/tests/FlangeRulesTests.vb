@@ -2,9 +2,7 @@ Imports Inventor
 
 Public Class FlangeRulesTests
     Sub New()
-        Dim valid = True
-        Globals.dblThickness = 0.5
-        Globals.SetThicknessTable(valid)
+        UseThickness(0.5)
         Globals.PlateItems.Clear()
     End Sub
 

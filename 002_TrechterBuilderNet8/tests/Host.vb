@@ -33,6 +33,13 @@ Public Module Host
         Return System.Windows.Forms.Application.OpenForms.OfType(Of TrechterMain)().Last()
     End Function
 
+    ''' <summary>Sets the thickness and its table, as a run does.</summary>
+    Public Sub UseThickness(cm As Double)
+        Dim valid = True
+        Globals.dblThickness = cm
+        Globals.SetThicknessTable(valid)
+    End Sub
+
     Public Function Part(app As Inventor.Application) As SurfaceBody
         Return app.ActiveDocument.ComponentDefinition.SurfaceBodies(1)
     End Function

@@ -23,9 +23,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub HolePatternPicksSingleEndOrCornerLayout()
-        Dim valid = True
-        Globals.dblThickness = 0.5
-        Globals.SetThicknessTable(valid)
+        UseThickness(0.5)
         Dim Pattern = Function(length As Double)
                           Dim qty As Integer, hoh As Double, offset As Double
                           Globals.CalcHolePattern(length, qty, hoh, offset)
@@ -38,9 +36,7 @@ Public Class RulesTests
 
     <Fact>
     Public Sub FlangeLengthFollowsTheAngleWithinItsBounds()
-        Dim valid = True
-        Globals.dblThickness = 0.3
-        Globals.SetThicknessTable(valid)
+        UseThickness(0.3)
         Assert.Equal(5.0, ManageFlangeItems.GetFlangeLength(0))
         Assert.Equal(Math.Round(10 - 0.3 / Math.Tan(Math.PI / 6), 2), ManageFlangeItems.GetFlangeLength(30))
         Assert.Equal(5.0, ManageFlangeItems.GetFlangeLength(90))

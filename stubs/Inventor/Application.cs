@@ -137,10 +137,9 @@ namespace Inventor
         public AttributeSets AttributeSets { get; } = new AttributeSets();
         public AttributeManager AttributeManager { get; }
         public bool IsModifiable => true;
-        public int RebuildCount { get; private set; }
         public void Activate() => App.ActiveDocument = this;
         public void Close(bool skipSave = false) => App.Documents.Close(this);
-        public bool Rebuild2(bool acceptErrors = false) { RebuildCount++; return true; }
+        public bool Rebuild2(bool acceptErrors = false) => true;
         public void Update() { }
         public bool Update2(bool acceptErrors = false) => true;
     }
@@ -260,10 +259,8 @@ namespace Inventor
         public string DisplayName { get; internal set; }
         public string InternalName { get; internal set; }
         public string ClientId { get; internal set; }
-        public int ExecuteCount { get; private set; }
         public event ButtonDefinitionSink_OnExecuteEventHandler OnExecute;
-        public void Execute() { ExecuteCount++; OnExecute?.Invoke(new NameValueMap()); }
-        public void Delete() { }
+        public void Execute() => OnExecute?.Invoke(new NameValueMap());
     }
 
     public class ButtonDefinition : ControlDefinition { }

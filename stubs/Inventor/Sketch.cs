@@ -85,7 +85,6 @@ namespace Inventor
         public GeometricConstraint AddParallel(object a, object b, bool c = false, bool d = false) => Add(ObjectTypeEnum.kParallelConstraintObject, a, b);
         public GeometricConstraint AddCollinear(object a, object b, bool c = false, bool d = false) => Add(ObjectTypeEnum.kCollinearConstraintObject, a, b);
         public GeometricConstraint AddCoincident(object a, object b) => Add(ObjectTypeEnum.kCoincidentConstraintObject, a, b);
-        public GeometricConstraint AddTangent(object a, object b) => Add(ObjectTypeEnum.kTangentConstraintObject, a, b);
     }
 
     public class DimensionConstraint

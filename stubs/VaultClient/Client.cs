@@ -105,7 +105,6 @@ namespace Autodesk.DataManagement.Client.Framework.Forms
         public string DialogTitle => Text;
         public string Text1 => text1.Text;
         public string Text2 => text2.Text;
-        public string Text3 => text3.Text;
         public int Percent => bar.Value;
 
         public bool AllowCancel
