@@ -60,12 +60,20 @@ namespace CefSharp.WinForms
                 else status = Http(url, out error, out text);
             }
             if (id != navigation) return;
+            if (IsHandleCreated) BeginInvoke((Action)Invalidate);
             if (error != CefErrorCode.None) LoadError?.Invoke(this, new LoadErrorEventArgs(url, error, text ?? error.ToString()));
             else
             {
                 IsPageLoaded = status >= 200 && status <= 299;
                 FrameLoadEnd?.Invoke(this, new FrameLoadEndEventArgs(url, status));
             }
+        }
+
+        /// <summary>Not a renderer: shows the address of the page and whether it loaded.</summary>
+        protected override void OnPaint(PaintEventArgs e)
+        {
+            base.OnPaint(e);
+            TextRenderer.DrawText(e.Graphics, (IsPageLoaded ? "Loaded " : "Not loaded ") + Address, Font, ClientRectangle, ForeColor, TextFormatFlags.WordBreak | TextFormatFlags.NoPrefix);
         }
 
         IResourceHandler Resource(string url)
