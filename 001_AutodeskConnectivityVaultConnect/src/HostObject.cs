@@ -78,7 +78,7 @@ namespace Autodesk.Connectivity.VaultConnect
         delegate void getIsEntitledDelegate(IJavascriptCallback callback);
         /// <summary>
         /// Unavailable and error entitlements reload or show an error and never invoke the
-        /// callback; only Entitled, NotEntitled or NoSubscription are returned to script, as
+        /// callback; only Entitled, NotAssignedAccess or NonSubscriber are returned to script, as
         /// integers.
         /// </summary>
         public void GetIsEntitled(IJavascriptCallback callback)
@@ -98,7 +98,7 @@ namespace Autodesk.Connectivity.VaultConnect
                             m_entitlementStatus = EntitlementStatus.Entitled;
                             break;
                         case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.OutOfTrial:
-                            // Out of trial means NotEntitled for a subscriber and NoSubscription
+                            // Out of trial means NotAssignedAccess for a subscriber and NonSubscriber
                             // otherwise.
                             m_entitlementStatus = LicenseManager.Instance.IsSubscriber() ? EntitlementStatus.NotAssignedAccess : EntitlementStatus.NonSubscriber;
                             break;
