@@ -274,6 +274,8 @@ namespace Inventor
 
     public class CornerRoundDefinition
     {
+        /// <summary>The first edge set is the collection itself, so edges added to it later are part of it.</summary>
+        internal EdgeCollection FirstEdges;
         public List<(List<Edge> edges, double radius)> EdgeSets { get; } = new List<(List<Edge>, double)>();
         public void AddEdgeSet(EdgeCollection edges, object radius) => EdgeSets.Add((edges.List.Cast<Edge>().ToList(), Convert.ToDouble(radius)));
     }
@@ -281,18 +283,16 @@ namespace Inventor
     public class CornerRoundFeatures : Coll<CornerRoundFeature>
     {
         internal SheetMetalFeatures F;
-        /// <summary>The first edge set is the collection itself, so edges added to it later are part of it.</summary>
         public CornerRoundDefinition CreateCornerRoundDefinition(EdgeCollection edges, object radius)
         {
-            var d = new CornerRoundDefinition();
+            var d = new CornerRoundDefinition { FirstEdges = edges };
             d.EdgeSets.Add((null, Convert.ToDouble(radius)));
-            first[d] = edges;
             return d;
         }
-        readonly Dictionary<CornerRoundDefinition, EdgeCollection> first = new Dictionary<CornerRoundDefinition, EdgeCollection>();
+
         public CornerRoundFeature Add(CornerRoundDefinition d)
         {
-            d.EdgeSets[0] = (first[d].List.Cast<Edge>().ToList(), d.EdgeSets[0].radius);
+            d.EdgeSets[0] = (d.FirstEdges.List.Cast<Edge>().ToList(), d.EdgeSets[0].radius);
             var c = F.Add(new CornerRoundFeature { Definition = d, Values = string.Join("; ", d.EdgeSets.Select(s => $"{s.edges.Count} edges r {s.radius:0.##}")) });
             List.Add(c);
             return c;
