@@ -28,6 +28,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			errors.Add(SharedViewsErrorType.TimeOut, "TimeOut");
 			errors.Add(SharedViewsErrorType.ServiceNotAvailable, "ServiceNotAvailable");
 			errors.Add(SharedViewsErrorType.UnknownError, "UnknownError");
+			errors.Add(SharedViewsErrorType.NetworkNotAvailable, "NetworkNotAvailable");
 		}
 
 		public string BuildErrorPageUrl(SharedViewsErrorType errorType)

@@ -247,15 +247,16 @@ namespace Autodesk.Connectivity.VaultConnect
                 // and the response is set from the exception type.
                 var sharedViewBrowser = m_sharedViewsControl.GetSharedViewsBrowser();
                 
-                string FileNameFormat = "https://sharedview/" + sessionData.FileName;
-                // File name and virtual path are escaped because they are embedded in
+                string FileNameFormat = "https://sharedview/" + Uri.EscapeDataString(sessionData.FileName);
+                // The address escapes the file name, which the request handler unescapes. File
+                // name and address are escaped again because they are embedded in
                 // single-quoted script literals; the upload id is a hex GUID and the size a
                 // number, so neither needs escaping.
                 string uploadFileString = $"startUpload('{sessionData.UploadId}', '{EscapeForScript(sessionData.FileName)}', '{EscapeForScript(sessionData.FileName)}', '{sessionData.FileSize}', '{EscapeForScript(FileNameFormat)}')";
 
-                sharedViewBrowser.ExecuteScriptAsync(uploadFileString);
                 sessionData.m_UploadFileResponse =
                     new UploadFileResponse(global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.InProgress, global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.Unknown);
+                sharedViewBrowser.ExecuteScriptAsync(uploadFileString);
             }
             catch (Exception ex)
             {

@@ -53,7 +53,7 @@ namespace Autodesk.Connectivity.VaultConnect
 				var targetFullPath = Path.GetFullPath(Path.Combine(fileFolder, targetFilePath));
 
 				// Need to be under Folder.
-				if (!targetFullPath.StartsWith(fileFolder, StringComparison.OrdinalIgnoreCase))
+				if (!targetFullPath.StartsWith(fileFolder.TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase))
 				{
 					return null;
 				}

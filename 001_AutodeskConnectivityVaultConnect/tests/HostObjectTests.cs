@@ -15,7 +15,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
         readonly PanelServer server = new PanelServer();
         readonly ShareViewProxy proxy;
         readonly SharedViewsActivityControl control;
-        int loads;
+        readonly int firstLoad;
 
         public HostObjectTests()
         {
@@ -24,11 +24,12 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             SetSetting("UseEntitlementCheck", "1");
             proxy = new ShareViewProxy(IntPtr.Zero);
             control = Panel(proxy);
-            control.GetSharedViewsBrowser().FrameLoadEnd += (s, e) => loads++;
             Pump(() => control.GetSharedViewsBrowser().IsPageLoaded);
-            System.Threading.Thread.Sleep(100);
-            loads = 0;
+            firstLoad = server.Requests;
         }
+
+        /// <summary>Loads of the panel since the first, as the panel's server saw them.</summary>
+        int Reloads => server.Requests - firstLoad;
 
         public void Dispose() { sso.FailLogIn = false; server.Dispose(); DisposePanels(); }
 
@@ -65,7 +66,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             sso.FailLogIn = true;
             var unanswered = new Callback();
             control.HostObject.GetOAuth2Token(unanswered);
-            Pump(() => loads == 1);
+            Pump(() => Reloads == 1);
             Assert.Empty(unanswered.Calls);
         }
 
@@ -108,7 +109,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             sso.FailLogIn = true;
             var cb = new Callback();
             control.HostObject.GetIsEntitled(cb);
-            Pump(() => loads == 1);
+            Pump(() => Reloads == 1);
             Assert.Empty(cb.Calls);
         }
 

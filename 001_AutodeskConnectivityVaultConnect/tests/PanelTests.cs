@@ -81,9 +81,9 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
                 var control = Panel(proxy);
                 var browser = control.GetSharedViewsBrowser();
                 Pump(() => browser.IsPageLoaded);
-                proxy.DisplayErrorInSharedViewsPanel(SharedViewsErrorType.UnknownError);
+                proxy.DisplayErrorInSharedViewsPanel(SharedViewsErrorType.NetworkNotAvailable);
                 Assert.False(browser.Visible);
-                Assert.EndsWith("err=UnknownError", ErrorBrowser(control).Address);
+                Assert.EndsWith("err=NetworkNotAvailable", ErrorBrowser(control).Address);
                 control.HostObject.ErrorPageRefresh();
                 Assert.Same(browser, control.GetSharedViewsBrowser());
                 Assert.True(browser.Visible);

@@ -79,11 +79,14 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             target.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).SetValue(target, value);
     }
 
-    /// <summary>A local HTTP server answering every request with Status.</summary>
+    /// <summary>A local HTTP server answering every request with Status, counting them.</summary>
     sealed class PanelServer : IDisposable
     {
         readonly HttpListener listener = new HttpListener();
         public int Status = 200;
+        int requests;
+        /// <summary>Requests received so far.</summary>
+        public int Requests => Volatile.Read(ref requests);
         public string Address { get; }
 
         public PanelServer()
@@ -102,6 +105,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
                     try
                     {
                         var c = listener.GetContext();
+                        Interlocked.Increment(ref requests);
                         c.Response.StatusCode = Status;
                         c.Response.Close();
                     }

@@ -38,27 +38,30 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             return path;
         }
 
-        /// <summary>Uploads while watching the progress dialog; the watcher may act on it.</summary>
+        /// <summary>
+        /// Uploads, recording each percentage as the progress dialog shows it; the watcher may act on
+        /// the open dialog.
+        /// </summary>
         IUploadFileResponse Upload(string path, List<int> percents, Action<CommonProgressDlg> watch = null)
         {
-            var timer = new Timer { Interval = 20 };
-            timer.Tick += (s, e) =>
+            EventHandler opened = (s, e) =>
             {
-                foreach (var dlg in Application.OpenForms.OfType<CommonProgressDlg>().ToList())
-                {
-                    percents.Add(dlg.Percent);
-                    watch?.Invoke(dlg);
-                }
+                var dlg = (CommonProgressDlg)s;
+                foreach (var label in dlg.Controls.OfType<Label>()) label.TextChanged += (l, t) => percents.Add(dlg.Percent);
             };
+            var timer = new Timer { Interval = 20 };
+            timer.Tick += (s, e) => Application.OpenForms.OfType<CommonProgressDlg>().ToList().ForEach(dlg => watch?.Invoke(dlg));
+            CommonProgressDlg.Opened += opened;
             timer.Start();
-            try { return proxy.UploadFile(path); } finally { timer.Stop(); }
+            try { return proxy.UploadFile(path); } finally { timer.Stop(); CommonProgressDlg.Opened -= opened; }
         }
 
         [Fact]
         public void UploadSharesTheFileThroughThePanel()
         {
             Pump(() => control.GetSharedViewsBrowser().IsPageLoaded);
-            var path = NewFile("part 'one'.ipt", 400 * 1024);
+            var path = NewFile("part 'one' %41.ipt", 400 * 1024);
+            NewFile("part 'one' A.ipt", 1000);
             var hash = BitConverter.ToString(SHA1.Create().ComputeHash(File.ReadAllBytes(path))).Replace("-", "").ToLowerInvariant();
             var percents = new List<int>();
             var r = Upload(path, percents);
@@ -68,6 +71,21 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             Assert.EndsWith("/viewer/v1/viewables/" + hash + "/thumbnail", r.UploadedFileThumbnailURL);
             Assert.Contains(percents, p => p > 0 && p < 100);
             Assert.Equal(percents.OrderBy(p => p), percents);
+        }
+
+        [Fact]
+        public void EmptyFilesAreSharedAndTheDialogCloses()
+        {
+            Pump(() => control.GetSharedViewsBrowser().IsPageLoaded);
+            var path = NewFile("empty.bin", 0);
+            for (int i = 0; i < 10; i++)
+            {
+                // Once the page reports the upload done, the dialog closes within a poll; one still
+                // open long after that has hung, and is closed to end the test.
+                int ticksDone = 0;
+                var r = Upload(path, new List<int>(), dlg => { if (!dlg.AllowCancel && ++ticksDone == 250) dlg.Close(); });
+                Assert.Equal(StatusCode.Succeeded, r.Status);
+            }
         }
 
         [Fact]
@@ -107,6 +125,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
         {
             var path = NewFile("a b.bin", 10);
             File.WriteAllText(Path.Combine(folder, "..", "other.txt"), "secret");
+            File.WriteAllText(Directory.CreateDirectory(folder + "-private").FullName + "/secret.txt", "secret");
             SetField(proxy, "m_UploadSessionData", new ShareViewProxy.UploadSessionData(path));
             IRequestHandler handler = new SharedViewsLocalFileRequestHandler(control);
             IResourceHandler Serve(string url)
@@ -117,6 +136,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             }
             using (var served = Serve("https://sharedview/a%20b.bin")) Assert.Equal(10, served.Stream.Length);
             Assert.Null(Serve("https://sharedview/..%2Fother.txt"));
+            Assert.Null(Serve("https://sharedview/..%2Fshare-private%2Fsecret.txt"));
             Assert.Null(Serve("https://sharedview/absent.bin"));
             Assert.Null(Serve("https://sharedview/a%00b.bin"));
             Assert.Null(Serve("http://127.0.0.1:9/a%20b.bin"));

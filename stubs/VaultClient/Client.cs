@@ -96,9 +96,11 @@ namespace Autodesk.DataManagement.Client.Framework.Forms
             cancel.Click += (s, e) => worker.CancelAsync();
             worker.DoWork += (s, e) => DoWork?.Invoke(this, e);
             worker.RunWorkerCompleted += (s, e) => Close();
-            Shown += (s, e) => worker.RunWorkerAsync(Argument);
+            Shown += (s, e) => { Opened?.Invoke(this, e); worker.RunWorkerAsync(Argument); };
         }
 
+        /// <summary>Raised when a dialog shows, before its work starts: lets a test watch it.</summary>
+        public static event EventHandler Opened;
         public event DoWorkEventHandler DoWork;
         public object Argument { get; set; }
         public bool CancellationPending => worker.CancellationPending;
