@@ -40,7 +40,6 @@ Public Class ManageFlangeItems
         Dim tempEdges As New List(Of Edge)
 
         Dim dblAngle As Double = 0
-        Dim TagKeyWord As String = ""
         For Each oedge As Edge In oPlateItem.GetDerivedFace.Edges
             EdgeCollection.Add(oedge)
         Next
@@ -70,6 +69,7 @@ Public Class ManageFlangeItems
 
             tempEdges = oFlangeItems(i).GetDerivedEdges
             Dim oEdge1 As Edge = tempEdges(0)
+            Dim TagKeyWord As String = ""
             ' The neighbour is the face of the first edge that is not the plate face; if there are
             ' several, the last one wins.
             For Each oface As Face In oEdge1.Faces
@@ -86,8 +86,7 @@ Public Class ManageFlangeItems
                 End If
             Next
 
-            ' TagKeyWord is declared outside the loop, so a flange whose first edge has no other
-            ' face keeps the tag of the flange before it.
+            ' A flange whose first edge has no other face keeps an empty tag and stays flat.
             oFlangeItems(i).SetTag(TagKeyWord)
 
         Next

@@ -64,16 +64,16 @@ Public Class BuildTests
     End Sub
 
     Const Hopper As String = "Thickness 0.5" & vbLf & "SheetMetal" & vbLf &
-        "Face -20,-20,50 20,-20,50 20,20,50 -20,20,50" & vbLf &
-        "Face -20,-20,30 20,-20,30 20,-20,50 -20,-20,50" & vbLf &
-        "Face 20,-20,30 20,20,30 20,20,50 20,-20,50" & vbLf &
-        "Face 20,20,30 -20,20,30 -20,20,50 20,20,50" & vbLf &
-        "Face -20,20,30 -20,-20,30 -20,-20,50 -20,20,50" & vbLf &
-        "Face -5,-5,0 5,-5,0 20,-20,30 -20,-20,30" & vbLf &
-        "Face 5,-5,0 5,5,0 20,20,30 20,-20,30" & vbLf &
-        "Face 5,5,0 -5,5,0 -20,20,30 20,20,30" & vbLf &
-        "Face -5,5,0 -5,-5,0 -20,-20,30 -20,20,30" & vbLf &
-        "Face -5,-5,0 -5,5,0 5,5,0 5,-5,0"
+        "Face -25,-20,60 25,-20,60 25,20,60 -25,20,60" & vbLf &
+        "Face -25,-20,35 25,-20,35 25,-20,60 -25,-20,60" & vbLf &
+        "Face 25,-20,35 25,20,35 25,20,60 25,-20,60" & vbLf &
+        "Face 25,20,35 -25,20,35 -25,20,60 25,20,60" & vbLf &
+        "Face -25,20,35 -25,-20,35 -25,-20,60 -25,20,60" & vbLf &
+        "Face -6,-5,0 6,-5,0 25,-20,35 -25,-20,35" & vbLf &
+        "Face 6,-5,0 6,5,0 25,20,35 25,-20,35" & vbLf &
+        "Face 6,5,0 -6,5,0 -25,20,35 25,20,35" & vbLf &
+        "Face -6,5,0 -6,-5,0 -25,-20,35 -25,20,35" & vbLf &
+        "Face -6,-5,0 -6,5,0 6,5,0 6,-5,0"
 
     Shared Sub OpenTopAndBottom(body As SurfaceBody)
         Globals.SetAttribute(body.Faces(1).AttributeSets, "Tag", "open1")
@@ -153,17 +153,29 @@ Public Class BuildTests
     End Function
 
     <Fact>
-    Public Sub HorizontalFlangesResetTheFlangesOnLevelEdgesAndLeaveNoHelpers()
+    Public Sub HorizontalFlangesLevelTheFlangesOnLevelEdgesAndLeaveNoHelpers()
         Dim plain = HopperFlangesOnLevelEdges(False)
         Dim levelled = HopperFlangesOnLevelEdges(True)
         Assert.Equal(8, levelled.Count)
         Assert.All(plain, Sub(f) Assert.NotEqual(90.0, f.Definition.Angle))
-        Dim walls = levelled.Take(4).ToList() ' the walls are faces 2-5, built first
-        For Each f In walls
+        For Each f In levelled
             Dim normal(2) As Double
             f.Faces(1).Evaluator.GetNormal({0.0, 0.0}, normal)
             Assert.Equal(1.0, Math.Abs(normal(2)), 6)
         Next
-        Assert.All(levelled.Except(walls), Sub(f) Assert.NotEqual(plain(0).Definition.Angle, f.Definition.Angle))
+        ' The walls (faces 2-5) are built first; the sloping plates lean 23.2 and 28.5 degrees out.
+        Assert.Equal({90.0, 90.0, 90.0, 90.0, 66.8, 61.5, 66.8, 61.5}, levelled.Select(Function(f) f.Definition.Angle))
+    End Sub
+
+    <Fact>
+    Public Sub OpenBoxBuildsEveryPlateWithoutFlangesOnItsRim()
+        Dim app = Run("Thickness 0.5" & vbLf & "SheetMetal" & vbLf &
+            "Face 0,0,0 0,30,0 40,30,0 40,0,0" & vbLf &
+            "Face 0,0,0 40,0,0 40,0,20 0,0,20" & vbLf &
+            "Face 40,0,0 40,30,0 40,30,20 40,0,20" & vbLf &
+            "Face 40,30,0 0,30,0 0,30,20 40,30,20" & vbLf &
+            "Face 0,30,0 0,0,0 0,0,20 0,30,20")
+        Assert.Equal({4, 3, 3, 3, 3}, Parts(app).Select(Function(f) f.FlangeFeatures.Count))
+        Assert.All(Parts(app).SelectMany(AddressOf Flanges), Sub(d) Assert.Equal(180 - 270 / 2, d.Angle))
     End Sub
 End Class

@@ -47,12 +47,14 @@ Public Class RulesTests
     Public Sub AngleBetweenFacesCoversItsFourCases()
         Dim app = StartHost("Thickness 0.5" & vbLf &
             "Face 0,0,0 10,0,0 10,10,0 0,10,0" & vbLf &
-            "Face 0,0,10 0,10,10 10,10,10 10,0,10" & vbLf &
             "Face 20,0,0 20,0,10 20,10,10 20,10,0" & vbLf &
             "Face 5,0,15 15,0,5 15,10,5 5,10,15" & vbLf &
             "Face 30,0,0 30,10,0 30,10,10 30,0,10")
         Globals.oApp = app
         Dim faces = Part(app).Faces
-        Assert.Equal({180.0, 90.0, 225.0, 270.0}, Enumerable.Range(2, 4).Select(Function(i) Math.Round(Globals.CalculateAngle(faces(1), faces(i)), 6)))
+        Assert.Equal({90.0, 225.0, 270.0}, Enumerable.Range(2, 3).Select(Function(i) Math.Round(Globals.CalculateAngle(faces(1), faces(i)), 6)))
+        ' The funnel's top plate meets each side at an acute corner: outside, 360 less the side's slope.
+        Dim plates = Part(StartHost(Funnel)).Faces
+        Assert.Equal(360 - Math.Atan2(40, 15) * 180 / Math.PI, Globals.CalculateAngle(plates(1), plates(2)), 6)
     End Sub
 End Class

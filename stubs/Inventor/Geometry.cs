@@ -154,13 +154,15 @@ namespace Inventor
 
     public class TransientBRep
     {
-        /// <summary>A box body; its faces come bottom (low Z), top (high Z), then the four sides.</summary>
+        /// <summary>A box body; its faces come top (high Z), bottom (low Z), then the four sides.</summary>
         public SurfaceBody CreateSolidBlock(Box box)
         {
             Point a = box.Min, b = box.Max;
             Func<double, double, double, Point> p = (x, y, z) => new Point(x, y, z);
             var bottom = new[] { p(a.X, a.Y, a.Z), p(a.X, b.Y, a.Z), p(b.X, b.Y, a.Z), p(b.X, a.Y, a.Z) };
-            return SurfaceBody.Prism(bottom, new Point(0, 0, b.Z - a.Z));
+            var body = SurfaceBody.Prism(bottom, new Point(0, 0, b.Z - a.Z));
+            body.Faces.List.Reverse(0, 2);
+            return body;
         }
 
         public void Transform(SurfaceBody body, Matrix matrix)
@@ -181,14 +183,12 @@ namespace Inventor
             return pa.SelectMany(x => pb.Select(y => Distance(x, y))).Min();
         }
 
+        /// <summary>The angle between two lines, two planes, or a line and a plane: 0 to 90 degrees, in radians.</summary>
         public double GetAngle(object a, object b, object c = null)
         {
             Point da = Direction(a), db = Direction(b);
-            bool la = IsLine(a), lb = IsLine(b);
-            double cos = Math.Max(-1, Math.Min(1, da.Unit.Dot(db.Unit)));
-            if (la && lb) return Math.Acos(Math.Abs(cos));
-            if (la || lb) return Math.Asin(Math.Abs(cos));
-            return Math.Acos(cos);
+            double cos = Math.Abs(Math.Max(-1, Math.Min(1, da.Unit.Dot(db.Unit))));
+            return IsLine(a) == IsLine(b) ? Math.Acos(cos) : Math.Asin(cos);
         }
 
         static bool IsLine(object o) => o is Edge || o is SketchLine;

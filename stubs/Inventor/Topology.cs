@@ -156,6 +156,7 @@ namespace Inventor
         /// <summary>
         /// Builds faces from planar polygons (corners in order). Corners within 1e-6 are one vertex,
         /// and faces with two consecutive corners in common share that edge; all are numbered in order.
+        /// An edge runs against the corner order of the first face that holds it (along that of the second).
         /// </summary>
         internal static SurfaceBody FromPolygons(IEnumerable<IList<Point>> polygons)
         {
@@ -171,7 +172,7 @@ namespace Inventor
                     var e = body.Edges.List.FirstOrDefault(x => (x.StartVertex == a && x.StopVertex == b) || (x.StartVertex == b && x.StopVertex == a));
                     if (e == null)
                     {
-                        e = new Edge { StartVertex = a, StopVertex = b };
+                        e = new Edge { StartVertex = b, StopVertex = a };
                         a.Edges.List.Add(e); b.Edges.List.Add(e);
                         body.Edges.List.Add(e);
                     }
