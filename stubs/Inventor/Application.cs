@@ -137,7 +137,8 @@ namespace Inventor
         public AttributeSets AttributeSets { get; } = new AttributeSets();
         public AttributeManager AttributeManager { get; }
         public bool IsModifiable => true;
-        public void Activate() => App.ActiveDocument = this;
+        /// <summary>Makes this the active document; the host redraws.</summary>
+        public void Activate() { App.ActiveDocument = this; App.ActiveView.Update(); }
         public void Close(bool skipSave = false) => App.Documents.Close(this);
         public bool Rebuild2(bool acceptErrors = false) => true;
         public void Update() { }
@@ -207,6 +208,7 @@ namespace Inventor
 
     public class ClientGraphicsCollection : Coll<ClientGraphics>
     {
+        internal View View;
         public ClientGraphics Add(string clientId)
         {
             if (List.Any(x => x.ClientId == clientId)) throw new ArgumentException("client graphics exist: " + clientId);
@@ -222,7 +224,8 @@ namespace Inventor
         internal ClientGraphicsCollection Owner;
         public string ClientId { get; internal set; }
         public GraphicsNode AddNode(int id) { var n = new GraphicsNode(); List.Add(n); return n; }
-        public void Delete() => Owner.List.Remove(this);
+        /// <summary>Removes these graphics; the host redraws.</summary>
+        public void Delete() { Owner.List.Remove(this); Owner.View.Update(); }
     }
 
     public class GraphicsNode : Coll<TextGraphics>

@@ -20,6 +20,7 @@ namespace Inventor
         internal ComponentDefinition(Application app, Document doc)
         {
             App = app; Document = doc;
+            ClientGraphicsCollection = new ClientGraphicsCollection { View = app.ActiveView };
             SurfaceBodies.List.Add(new SurfaceBody());
             Parameters.List.Add(new Parameter { Name = "Thickness" });
             Features = new SheetMetalFeatures(this);
@@ -28,7 +29,7 @@ namespace Inventor
         }
         public SurfaceBodies SurfaceBodies { get; } = new SurfaceBodies();
         public Parameters Parameters { get; } = new Parameters();
-        public ClientGraphicsCollection ClientGraphicsCollection { get; } = new ClientGraphicsCollection();
+        public ClientGraphicsCollection ClientGraphicsCollection { get; }
         public SheetMetalFeatures Features { get; }
         public PlanarSketches Sketches { get; } = new PlanarSketches();
         public Coll<WorkSurface> WorkSurfaces { get; } = new Coll<WorkSurface>();
