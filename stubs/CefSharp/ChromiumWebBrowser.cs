@@ -1,7 +1,8 @@
 // Stand-in for the embedded browser control (namespace CefSharp.WinForms). A plain control, not a
-// renderer: a load asks the request handler first (a resource handler answers from its stream), else
-// reads a file: page from disk or makes a real HTTP request, then raises FrameLoadEnd or LoadError from
-// a background thread. Of the panel page's script it plays the two functions the component calls.
+// renderer: it starts once its window exists; a load asks the request handler first (a resource handler
+// answers from its stream), else reads a file: page from disk or makes a real HTTP request, then raises
+// FrameLoadEnd or LoadError from a background thread. Of the panel page's script it plays the two
+// functions the component calls.
 using System;
 using System.IO;
 using System.Linq;
@@ -35,10 +36,18 @@ namespace CefSharp.WinForms
         {
             if (IsDisposed) return;
             Address = url;
-            IsBrowserInitialized = true;
             IsPageLoaded = false;
             var id = Interlocked.Increment(ref navigation);
-            Run(() => Navigate(url, id));
+            if (IsBrowserInitialized) Run(() => Navigate(url, id));
+        }
+
+        /// <summary>The browser starts with its window, as the real one does, and loads the address it was given.</summary>
+        protected override void OnHandleCreated(EventArgs e)
+        {
+            base.OnHandleCreated(e);
+            if (IsBrowserInitialized) return;
+            IsBrowserInitialized = true;
+            if (Address.Length > 0) Load(Address);
         }
 
         public void Reload() => Load(Address);
