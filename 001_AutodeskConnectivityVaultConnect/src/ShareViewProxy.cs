@@ -290,9 +290,9 @@ namespace Autodesk.Connectivity.VaultConnect
                 return;
             }
 
-            // Integer truncation of the ratio, e.g. 512 of 2048 bytes gives 25. A zero total gives
-            // NaN or infinity before the cast.
-            int percentUpload = (int)(((double)uploadedBytes / totalBytes) * 100);
+            // Integer truncation of the ratio, e.g. 512 of 2048 bytes gives 25. A zero total, an
+            // empty file, counts as all of it.
+            int percentUpload = totalBytes == 0 ? 100 : (int)(((double)uploadedBytes / totalBytes) * 100);
 
             m_UploadSessionData.m_ProgressReporter.ReportProgress(percentUpload, m_UploadSessionData.m_ProgressReporter.DialogTitle, m_UploadSessionData.m_ProgressReporter.Text1, m_UploadSessionData.m_ProgressReporter.Text2, string.Format(Resource.ShareViewPercentageProcessed, percentUpload));
         }
@@ -317,14 +317,14 @@ namespace Autodesk.Connectivity.VaultConnect
                 (m_UploadSessionData.m_ProgressReporter as CommonProgressDlg).AllowCancel = false;
             }
            
-            if (status.Equals("SUCCESS"))
+            if ("SUCCESS".Equals(status))
             {
                 upLoadStatusCode = global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Succeeded;
             }
 
             // The viewable id is the last path segment of the viewer link, e.g. ".../abc123" gives
-            // base + "abc123/thumbnail". A null link throws here.
-            string thumbnailUrl = ComposeThumbnailURl(m_epInfo.BaseThumbnailURI.OriginalString, viewerLink.Substring(viewerLink.LastIndexOf('/') + 1));
+            // base + "abc123/thumbnail". Without a link there is no thumbnail.
+            string thumbnailUrl = viewerLink == null ? null : ComposeThumbnailURl(m_epInfo.BaseThumbnailURI.OriginalString, viewerLink.Substring(viewerLink.LastIndexOf('/') + 1));
             m_UploadSessionData.m_UploadFileResponse = new UploadFileResponse(upLoadStatusCode, this.ErrorCodeToReasonCode(errorCode), uploadId, thumbnailUrl, viewerLink); 
         }
 
@@ -444,7 +444,7 @@ namespace Autodesk.Connectivity.VaultConnect
                 FileName = Path.GetFileName(inputFilePath);
                 FileSize = new FileInfo(inputFilePath).Length;
                 FilePath = inputFilePath;
-                FilePathRoot = Path.GetDirectoryName(inputFilePath);
+                FilePathRoot = Path.GetDirectoryName(Path.GetFullPath(inputFilePath));
             }
 
             public string UploadId { get; }
@@ -456,7 +456,7 @@ namespace Autodesk.Connectivity.VaultConnect
 
         public class UploadFileResponse : global::Connectivity.Common.Vault.Interfaces.ShareView.IUploadFileResponse
         {
-            readonly System.Net.HttpStatusCode m_httpStatusCode;
+            System.Net.HttpStatusCode m_httpStatusCode;
             readonly string m_UploadedFileURL;
             readonly string m_UploadedFileID;
             readonly string m_UploadedFileThumbnailURL;
@@ -488,7 +488,7 @@ namespace Autodesk.Connectivity.VaultConnect
             }
             public global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode Status { get; set; }
             public global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode Reason { get; set; }
-            public HttpStatusCode HttpResponseCode { get; set; }
+            public HttpStatusCode HttpResponseCode { get => m_httpStatusCode; set => m_httpStatusCode = value; }
             public string UploadedFileURL { get => m_UploadedFileURL; }
             public string UploadedFileID { get => m_UploadedFileID; }
             public string UploadedFileThumbnailURL { get => m_UploadedFileThumbnailURL; }

@@ -17,6 +17,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			{
 				components.Dispose();
 			}
+			Autodesk.DataManagement.Client.Framework.Forms.SkinUtils.WinFormsTheme.Instance.OnApplyTheme -= OnApplyTheme;
 			base.Dispose(disposing);
 		}
 

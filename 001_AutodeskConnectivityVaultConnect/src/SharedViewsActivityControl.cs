@@ -16,7 +16,7 @@ namespace Autodesk.Connectivity.VaultConnect
 		private ChromiumWebBrowser m_sharedViewsBrowser;
 		private ChromiumWebBrowser m_errorBrowser;
 		/// <summary>
-		/// Set when a frame finishes loading at a path and query other than the panel URI's. Once
+		/// Set when the main frame finishes loading at a path and query other than the panel URI's. Once
 		/// set, recovering from the error page rebuilds the browser instead of just showing the old
 		/// one again.
 		/// </summary>
@@ -25,7 +25,8 @@ namespace Autodesk.Connectivity.VaultConnect
 		public const string URL_PREFIX = "https://sharedview/";
 
 		/// <summary>
-		/// Every theme change reloads the panel from its URI through ReloadSharedViews(true).
+		/// Every theme change reloads the panel from its URI through ReloadSharedViews(true), until
+		/// the control is disposed.
 		/// </summary>
 		public SharedViewsActivityControl(ShareViewProxy proxy)
 		{
@@ -121,6 +122,12 @@ namespace Autodesk.Connectivity.VaultConnect
 				return;
 			}
 
+			// Only the panel page itself counts; frames embedded in it load other addresses.
+			if (!frameLoadEndArgs.Frame.IsMain)
+			{
+				return;
+			}
+
 			if (!IsTargetPanelUrl(frameLoadEndArgs.Url))
 			{
 				m_crossSiteHappened = true;
@@ -156,6 +163,11 @@ namespace Autodesk.Connectivity.VaultConnect
 			if (InvokeRequired)
 			{
 				Invoke(new EventHandler<LoadErrorEventArgs>(Browser_LoadError), sender, e);
+				return;
+			}
+
+			if (!e.Frame.IsMain)
+			{
 				return;
 			}
 

@@ -66,6 +66,24 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
         }
 
         [Fact]
+        public void FramesInThePanelPageNeitherShowTheErrorPageNorCountAsCrossSite()
+        {
+            using (var frame = new PanelServer { Status = 404 })
+            using (var server = new PanelServer { Page = $"<iframe src=\"{frame.Address}other\"></iframe><iframe src=\"http://127.0.0.1:9/\"></iframe>" })
+            {
+                var proxy = new ShareViewProxy(IntPtr.Zero);
+                var control = Panel(proxy);
+                var browser = control.GetSharedViewsBrowser();
+                Pump(() => browser.IsPageLoaded);
+                Assert.Equal(1, frame.Requests);
+                Assert.Null(ErrorBrowser(control));
+                proxy.DisplayErrorInSharedViewsPanel(SharedViewsErrorType.TimeOut);
+                proxy.ReloadSharedViews();
+                Assert.Same(browser, control.GetSharedViewsBrowser());
+            }
+        }
+
+        [Fact]
         public void ErrorPageAddressCarriesLanguageSchemeAndError()
         {
             var url = HtmlErrorPageHelper.Instance.BuildErrorPageUrl(SharedViewsErrorType.TimeOut);

@@ -79,11 +79,12 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             target.GetType().GetField(name, BindingFlags.NonPublic | BindingFlags.Instance).SetValue(target, value);
     }
 
-    /// <summary>A local HTTP server answering every request with Status, counting them.</summary>
+    /// <summary>A local HTTP server answering every request with Status and Page, counting them.</summary>
     sealed class PanelServer : IDisposable
     {
         readonly HttpListener listener = new HttpListener();
         public int Status = 200;
+        public string Page = "";
         int requests;
         /// <summary>Requests received so far.</summary>
         public int Requests => Volatile.Read(ref requests);
@@ -107,7 +108,7 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
                         var c = listener.GetContext();
                         Interlocked.Increment(ref requests);
                         c.Response.StatusCode = Status;
-                        c.Response.Close();
+                        c.Response.Close(System.Text.Encoding.UTF8.GetBytes(Page), false);
                     }
                     catch { }
                 }

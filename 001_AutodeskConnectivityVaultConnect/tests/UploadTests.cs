@@ -140,6 +140,12 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             Assert.Null(Serve("https://sharedview/absent.bin"));
             Assert.Null(Serve("https://sharedview/a%00b.bin"));
             Assert.Null(Serve("http://127.0.0.1:9/a%20b.bin"));
+            var cwd = Environment.CurrentDirectory;
+            Environment.CurrentDirectory = folder;
+            try { SetField(proxy, "m_UploadSessionData", new ShareViewProxy.UploadSessionData("a b.bin")); }
+            finally { Environment.CurrentDirectory = cwd; }
+            using (var served = Serve("https://sharedview/a%20b.bin")) Assert.Equal(10, served.Stream.Length);
+            Assert.Null(Serve("https://sharedview/..%2Fother.txt"));
         }
 
         class Reporter : ICommonProgressReporter
@@ -168,6 +174,9 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             Assert.EndsWith("/viewables/abc/thumbnail", r.UploadedFileThumbnailURL);
             proxy.UploadCompleted(null, "id1", "FAILED", 0, "", "");
             Assert.Equal((StatusCode.Pending, ReasonCode.UploadBadRequest), (session.m_UploadFileResponse.Status, session.m_UploadFileResponse.Reason));
+            session.m_UploadFileResponse.Status = StatusCode.InProgress;
+            proxy.UploadCompleted(null, "id1", null, 1, "", null);
+            Assert.Equal((StatusCode.Pending, ReasonCode.UploadForbidden, null), (session.m_UploadFileResponse.Status, session.m_UploadFileResponse.Reason, session.m_UploadFileResponse.UploadedFileThumbnailURL));
         }
 
         [Fact]

@@ -14,7 +14,8 @@ namespace CefSharp
 {
     public interface IWebBrowser { }
     public interface IBrowser { }
-    public interface IFrame { }
+    public interface IFrame { bool IsMain { get; } }
+    internal class Frame : IFrame { public bool IsMain { get; set; } }
     public interface IDragData { }
     public class DraggableRegion { }
     public class BindingOptions { }
@@ -72,14 +73,16 @@ namespace CefSharp
 
     public class FrameLoadEndEventArgs : EventArgs
     {
-        public FrameLoadEndEventArgs(string url, int httpStatusCode) { Url = url; HttpStatusCode = httpStatusCode; }
+        public FrameLoadEndEventArgs(IFrame frame, string url, int httpStatusCode) { Frame = frame; Url = url; HttpStatusCode = httpStatusCode; }
+        public IFrame Frame { get; }
         public string Url { get; }
         public int HttpStatusCode { get; }
     }
 
     public class LoadErrorEventArgs : EventArgs
     {
-        public LoadErrorEventArgs(string failedUrl, CefErrorCode errorCode, string errorText) { FailedUrl = failedUrl; ErrorCode = errorCode; ErrorText = errorText; }
+        public LoadErrorEventArgs(IFrame frame, string failedUrl, CefErrorCode errorCode, string errorText) { Frame = frame; FailedUrl = failedUrl; ErrorCode = errorCode; ErrorText = errorText; }
+        public IFrame Frame { get; }
         public string FailedUrl { get; }
         public CefErrorCode ErrorCode { get; }
         public string ErrorText { get; }

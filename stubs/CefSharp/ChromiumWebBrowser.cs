@@ -1,8 +1,8 @@
 // Stand-in for the embedded browser control (namespace CefSharp.WinForms). A plain control, not a
 // renderer: it starts once its window exists; a load asks the request handler first (a resource handler
-// answers from its stream), else reads a file: page from disk or makes a real HTTP request, then raises
-// FrameLoadEnd or LoadError from a background thread. Of the panel page's script it plays the two
-// functions the component calls.
+// answers from its stream), else reads a file: page from disk or makes a real HTTP request (and loads
+// the page's iframes), then raises FrameLoadEnd or LoadError for each frame from a background thread.
+// Of the panel page's script it plays the two functions the component calls.
 using System;
 using System.IO;
 using System.Linq;
@@ -55,9 +55,9 @@ namespace CefSharp.WinForms
         /// <summary>The browser works on threads of its own, as the real one does.</summary>
         static void Run(ThreadStart work) => new Thread(work) { IsBackground = true }.Start();
 
-        void Navigate(string url, int id)
+        void Navigate(string url, int id, bool main = true)
         {
-            int status; CefErrorCode error = CefErrorCode.None; string text = null;
+            int status; CefErrorCode error = CefErrorCode.None; string text = null, page = null;
             using (var handler = Resource(url))
             {
                 if (handler != null) status = 200;
@@ -66,15 +66,20 @@ namespace CefSharp.WinForms
                     status = File.Exists(new Uri(url).LocalPath) ? 200 : 0;
                     if (status == 0) error = CefErrorCode.FileNotFound;
                 }
-                else status = Http(url, out error, out text);
+                else status = Http(url, out error, out text, out page);
             }
+            // The frames an HTTP page embeds load before the page itself ends loading.
+            if (main && page != null)
+                foreach (Match m in Regex.Matches(page, @"<iframe\b[^>]*\bsrc=""([^""]*)""", RegexOptions.IgnoreCase))
+                    Navigate(new Uri(new Uri(url), m.Groups[1].Value).AbsoluteUri, id, false);
             if (id != navigation) return;
-            if (IsHandleCreated) BeginInvoke((Action)Invalidate);
-            if (error != CefErrorCode.None) LoadError?.Invoke(this, new LoadErrorEventArgs(url, error, text ?? error.ToString()));
+            var frame = new Frame { IsMain = main };
+            if (main && IsHandleCreated) BeginInvoke((Action)Invalidate);
+            if (error != CefErrorCode.None) LoadError?.Invoke(this, new LoadErrorEventArgs(frame, url, error, text ?? error.ToString()));
             else
             {
-                IsPageLoaded = status >= 200 && status <= 299;
-                FrameLoadEnd?.Invoke(this, new FrameLoadEndEventArgs(url, status));
+                if (main) IsPageLoaded = status >= 200 && status <= 299;
+                FrameLoadEnd?.Invoke(this, new FrameLoadEndEventArgs(frame, url, status));
             }
         }
 
@@ -92,14 +97,19 @@ namespace CefSharp.WinForms
             return RequestHandler?.GetResourceRequestHandler(this, null, null, request, true, false, null, ref disableDefault)?.GetResourceHandler(this, null, null, request);
         }
 
-        static int Http(string url, out CefErrorCode error, out string text)
+        static int Http(string url, out CefErrorCode error, out string text, out string page)
         {
-            error = CefErrorCode.None; text = null;
+            error = CefErrorCode.None; text = null; page = null;
             var request = (HttpWebRequest)WebRequest.Create(url);
             request.Timeout = 15000;
             try
             {
-                using (var response = (HttpWebResponse)request.GetResponse()) return (int)response.StatusCode;
+                using (var response = (HttpWebResponse)request.GetResponse())
+                using (var reader = new StreamReader(response.GetResponseStream()))
+                {
+                    page = reader.ReadToEnd();
+                    return (int)response.StatusCode;
+                }
             }
             catch (WebException ex) when (ex.Response is HttpWebResponse r)
             {
