@@ -53,9 +53,8 @@ Public Class CreateFace
         Dim dblLines As New List(Of Double)
 
         For Each oEdG As Edge In oEdges
-            ' Curve types are compared by their raw enum number. Edges of this type are read as
-            ' arcs through Radius and SweepAngle.
-            If oEdG.CurveType = 5124 Then
+            ' Circular arc edges are read through Radius and SweepAngle.
+            If oEdG.CurveType = CurveTypeEnum.kCircularArcCurve Then
 
                 'angle edge recogniced
                 Dim oConnected As EdgeCollection = oEdG.TangentiallyConnectedEdges
@@ -81,7 +80,7 @@ Public Class CreateFace
                 Next
 
 
-            ElseIf oEdG.CurveType = 5128 Then
+            ElseIf oEdG.CurveType = CurveTypeEnum.kLineSegmentCurve Then
                 dblLines.Add(oEdG.StartVertex.Point.DistanceTo(oEdG.StopVertex.Point))
             End If
 

@@ -4,7 +4,8 @@ Public Class CreateFlanges
 
     ''' <summary>
     ''' Builds the flanges of all plates as one list. Flanges without a base edge or with angle 0
-    ''' are skipped, and flanges up to 90 degrees are built before the steeper ones.
+    ''' are skipped, and flanges up to 90 degrees are built before the steeper ones, each with the
+    ''' number of its own plate.
     ''' </summary>
     Public Shared Sub Start()
 
@@ -27,9 +28,9 @@ Public Class CreateFlanges
         Next
 
         'First the flanges up to 90 degrees
-        For i As Integer = 0 To PlateItems.Count
+        For i As Integer = 0 To PlateItems.Count - 1
             For j As Integer = 0 To FlangeItems.Count - 1
-                If Not FlangeItems(j).IsProcessed Then
+                If Not FlangeItems(j).IsProcessed AndAlso PlateItems(i).GetFlangeItems().Contains(FlangeItems(j)) Then
                     If FlangeItems(j).GetFlangeAngle <= 90 Then
                         ProcessFlange(j, FlangeItems, i)
                     End If
@@ -38,9 +39,9 @@ Public Class CreateFlanges
         Next
 
         'Then the remaining flanges
-        For i As Integer = 0 To PlateItems.Count
+        For i As Integer = 0 To PlateItems.Count - 1
             For j As Integer = 0 To FlangeItems.Count - 1
-                If Not FlangeItems(j).IsProcessed Then
+                If Not FlangeItems(j).IsProcessed AndAlso PlateItems(i).GetFlangeItems().Contains(FlangeItems(j)) Then
 
                     ProcessFlange(j, FlangeItems, i)
 

@@ -176,7 +176,7 @@ Public Class CreateSketch
                 ' True marks the point as a hole center.
                 Dim SketchPoint As SketchPoint = oSketch.SketchPoints.Add(PointX, True)
                 oGeoms.AddCoincident(SketchPoint, CtrSketchLines(j))
-                oDimens.AddTwoPointDistance(CtrSketchLines(0).StartSketchPoint, SketchPoint, DimensionOrientationEnum.kAlignedDim, TG.CreatePoint2d(CtrSketchLines(0).StartSketchPoint.Geometry.X + 1, CtrSketchLines(0).StartSketchPoint.Geometry.Y + 1), False)
+                oDimens.AddTwoPointDistance(CtrSketchLines(j).StartSketchPoint, SketchPoint, DimensionOrientationEnum.kAlignedDim, TG.CreatePoint2d(CtrSketchLines(j).StartSketchPoint.Geometry.X + 1, CtrSketchLines(j).StartSketchPoint.Geometry.Y + 1), False)
                 Dim SkPt1 As SketchPoint = SketchPoint
                 Dim SkPt2 As SketchPoint = Nothing
                 ' The first point is always placed, so with AantalGaten of 0 or 1 there is one

@@ -248,7 +248,7 @@ Public Class Globals
                     'Define slot in case trigger slot was found:
                     oProfile = oSketch.Profiles.AddForSolid
                     Dim oExtrudeDef As ExtrudeDefinition = oDoc.ComponentDefinition.Features.ExtrudeFeatures.CreateExtrudeDefinition(oProfile, PartFeatureOperationEnum.kCutOperation)
-                    oExtrudeDef.SetDistanceExtent(dblThickness, PartFeatureExtentDirectionEnum.kNegativeExtentDirection)
+                    oExtrudeDef.SetDistanceExtent(dblThickness, oDirection)
                     ExtrudeFeat = oDoc.ComponentDefinition.Features.ExtrudeFeatures.Add(oExtrudeDef)
                 End If
                 ' Only the first hole centre seeds a feature. The sketch-driven pattern below

@@ -30,8 +30,8 @@ Public Class TrechterMain
     ''' </summary>
     Private Sub TrechterMain_Close() Handles Me.Closed
         ' Clear client graphics. ' Note: These can't be undone
-        If SkeletonDoc.ComponentDefinition.ClientGraphicsCollection.Count > 0 Then
-            For Each g As Inventor.ClientGraphics In SkeletonDoc.ComponentDefinition.ClientGraphicsCollection
+        If SkeletonDoc IsNot Nothing AndAlso SkeletonDoc.ComponentDefinition.ClientGraphicsCollection.Count > 0 Then
+            For Each g As Inventor.ClientGraphics In SkeletonDoc.ComponentDefinition.ClientGraphicsCollection.Cast(Of Inventor.ClientGraphics).ToList()
                 g.Delete()
             Next
         End If
@@ -46,6 +46,7 @@ Public Class TrechterMain
             SkeletonDoc = obj.ActiveDocument
         Else
             Console.WriteLine("Inventor application is not running.")
+            Exit Sub
         End If
         osel = SkeletonDoc.SelectSet
         If SkeletonDoc.DocumentType <> Inventor.DocumentTypeEnum.kPartDocumentObject Then
@@ -110,11 +111,11 @@ Public Class TrechterMain
     End Sub
     Public Sub Button_Start_Click(sender As Object, e As EventArgs) Handles Button_Start.Click
         ''this macro will create a trechterbuilder. It takes a sheetmetal part as input
-        If oApp.ActiveDocument.FullFileName = "" Then
+        If SkeletonDoc.FullFileName = "" Then
             MsgBox("Save first")
             Exit Sub
         End If
-        If oApp.ActiveDocument.DocumentSubType.DocumentSubTypeID <> "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}" Then
+        If SkeletonDoc.DocumentSubType.DocumentSubTypeID <> "{9C464203-9BAE-11D3-8BAD-0060B0CE6BB4}" Then
             MsgBox("Convert document to sheetmetal")
             Exit Sub
         End If
@@ -314,8 +315,9 @@ Public Class TrechterMain
 
     ''' <summary>
     ''' Walks the same join graph as FindFacesToJoin, but on the derived part, whose edges only
-    ''' carry "join" because the tag copy above ran first. i must always equal the index of the item
-    ''' just added: it starts at 0 and is only raised by one before each recursive call.
+    ''' carry "join" because the tag copy above ran first. A face already made a plate item, as where
+    ''' joins form a ring, is not added again. i must always equal the index of the item just added:
+    ''' it starts at 0 and is only raised by one before each recursive call.
     ''' </summary>
     Sub CreatePlateItems(CurrentFace As Inventor.Face, ByRef JoinEdges As List(Of Edge), ByRef i As Integer)
         Dim tempitem As New PlateItem
@@ -332,7 +334,7 @@ Public Class TrechterMain
             If strTag.Contains("join") Then
                 JoinEdges.Add(e)
                 For Each o As Object In e.Faces
-                    If o Is CurrentFace Then
+                    If o Is CurrentFace OrElse PlateItems.Exists(Function(p) p.GetDerivedFace() Is o) Then
                         Continue For
                     Else
                         i += 1
@@ -410,7 +412,7 @@ Public Class TrechterMain
     ''' </summary>
     Public Sub ManageCheckboxes()
         'reset graphics
-        For Each g As Inventor.ClientGraphics In SkeletonDoc.ComponentDefinition.ClientGraphicsCollection
+        For Each g As Inventor.ClientGraphics In SkeletonDoc.ComponentDefinition.ClientGraphicsCollection.Cast(Of Inventor.ClientGraphics).ToList()
             g.Delete()
         Next
         oApp.ActiveView.Update()
@@ -682,17 +684,23 @@ Public Class TrechterMain
     End Sub
 
     ''' <summary>
-    ''' Graphics are looked up by the tag text. Entities without a matching graphic are ignored.
+    ''' Graphics are looked up by the tag text, or by "n - tag" as drawn with the plate numbers.
+    ''' Entities without a matching graphic are ignored.
     ''' </summary>
     Public Sub DeleteGraphics(ObjTagList As Dictionary(Of Object, String))
         Dim oCompDef As Inventor.ComponentDefinition = SkeletonDoc.ComponentDefinition
         Dim oCGCol As Inventor.ClientGraphicsCollection = oCompDef.ClientGraphicsCollection
         ' With tags shown and nothing drawn, there is nothing to delete.
         If CheckBox_ShowTags.Checked = True And oCGCol.Count = 0 Then Exit Sub
-        For Each TagString In ObjTagList.Values
+        For Each Entry In ObjTagList
+            Dim TagString As String = Entry.Value
             If TagString <> "" Then
                 Try
                     oCompDef.ClientGraphicsCollection.Item(TagString).Delete()
+                Catch
+                End Try
+                Try
+                    oCompDef.ClientGraphicsCollection.Item(GetAttribute(Entry.Key.AttributeSets, "Number") & " - " & TagString).Delete()
                 Catch
                 End Try
             End If

@@ -24,8 +24,9 @@ Public Class UserAddTag
         oSelectSet = oPartCompDocument.SelectSet
 
         Dim FaceList As New List(Of Inventor.Face)
+        ' Only faces are named; other selected entities are passed over.
         For Each ds In oSelectSet
-            FaceList.Add(ds)
+            If TypeOf ds Is Inventor.Face Then FaceList.Add(ds)
         Next
 
         For i = 0 To FaceList.Count - 1
@@ -58,8 +59,8 @@ Public Class UserAddTag
         Dim orderedAssetsAttName As String = "iLogicEntityNamesOrdered"
         Dim attNamedEntities As Inventor.Attribute = GetAttribute(doc, setName, orderedAssetsAttName)
 
-        ' The ordered list is rebuilt only when the new name is not already found in its text.
-        If attNamedEntities.Value.contains(Name) = False Then
+        ' The ordered list is rebuilt only when the new name is not already one of its entries.
+        If (vbTab & attNamedEntities.Value).contains(vbTab & Name & vbTab) = False Then
             Dim allNamedAttributes As Inventor.AttributesEnumerator = doc.AttributeManager.FindAttributes(setName, entityNameAttname)
             Dim allNamesString As String = ""
             For Each att As Inventor.Attribute In allNamedAttributes

@@ -120,6 +120,14 @@ Public Class BuildTests
         Assert.Equal(3, Parts(app).Count)
         Assert.Equal(2, Flanges(joined).Count)
         Assert.Equal({"Plaat 2:0", "Plaat 2:1"}, joined.FaceFeatures.Cast(Of FaceFeature).Select(Function(f) f.Name))
+        ' Four sides joined all round make a ring, built once as one part.
+        app = Run(Funnel, Sub(body)
+                              OpenTopAndBottom(body)
+                              For Each e In body.Edges.Cast(Of Edge).Where(Function(x) Not x.Faces.Cast(Of Face).Contains(body.Faces(1)) AndAlso Not x.Faces.Cast(Of Face).Contains(body.Faces(6)))
+                                  Globals.SetAttribute(e.AttributeSets, "Tag", "join")
+                              Next
+                          End Sub)
+        Assert.Equal({"Plaat 2:0", "Plaat 2:1", "Plaat 2:2", "Plaat 2:3"}, Parts(app).Single().FaceFeatures.Cast(Of FaceFeature).Select(Function(f) f.Name))
     End Sub
 
     <Fact>
@@ -133,6 +141,7 @@ Public Class BuildTests
         For Each features In Parts(app)
             Assert.Equal(0, features.HoleFeatures.Count)
             Assert.Equal(2, features.ExtrudeFeatures.Count)
+            Assert.All(features.ExtrudeFeatures.Cast(Of ExtrudeFeature), Sub(x) Assert.Equal(PartFeatureExtentDirectionEnum.kPositiveExtentDirection, x.Direction))
             Assert.Equal(2, features.SketchDrivenPatternFeatures.Count)
         Next
     End Sub

@@ -108,7 +108,7 @@ Public Class ILogicNameTests
     Public Sub SelectedFacesAreNamedInOrder()
         Dim app = StartHost(Funnel)
         Globals.oApp = app
-        SelectOnly(app, Part(app).Faces(2), Part(app).Faces(4))
+        SelectOnly(app, Part(app).Faces(2), Part(app).Edges(1), Part(app).Faces(4))
         UserAddTag.AddTop("Top")
         Dim names = Part(app).Faces.Cast(Of Face).Select(Function(f) UserAddTag.GetAttribute(f, "iLogicEntityNameSet", "iLogicEntityName").Value)
         Assert.Equal({"", "Top0", "", "Top1", "", ""}, names)
