@@ -88,12 +88,34 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
             }
         }
 
+        /// <summary>
+        /// Stands between the page's upload and the bound HostObject: once the upload has reported
+        /// progress, it holds it until the proxy has taken the cancel.
+        /// </summary>
+        class HeldUpload
+        {
+            readonly HostObject host;
+            readonly Func<bool> cancelTaken;
+            public volatile bool Reported;
+            public HeldUpload(HostObject host, Func<bool> cancelTaken) { this.host = host; this.cancelTaken = cancelTaken; }
+            public void UpdateUploadProgress(string id, long done, long total)
+            {
+                host.UpdateUploadProgress(id, done, total);
+                if (Reported) return;
+                Reported = true;
+                System.Threading.SpinWait.SpinUntil(cancelTaken, 20000);
+            }
+            public void UploadCompleted(string id, string status, int code, string message, string link) => host.UploadCompleted(id, status, code, message, link);
+        }
+
         [Fact]
         public void CancelDuringAnUploadGivesFailed()
         {
             Pump(() => control.GetSharedViewsBrowser().IsPageLoaded);
             var path = NewFile("large.bin", 3 * 1024 * 1024);
-            var r = Upload(path, new List<int>(), dlg => { if (dlg.Percent > 0) dlg.PressCancel(); });
+            var held = new HeldUpload(control.HostObject, () => proxy.GetUploadSessionData().m_UploadFileResponse.Status != StatusCode.InProgress);
+            control.GetSharedViewsBrowser().JavascriptObjectRepository.Register("HostObject", held);
+            var r = Upload(path, new List<int>(), dlg => { if (held.Reported) dlg.PressCancel(); });
             Assert.Equal(StatusCode.Failed, r.Status);
         }
 
