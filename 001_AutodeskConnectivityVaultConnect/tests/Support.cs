@@ -108,7 +108,9 @@ namespace Autodesk.Connectivity.VaultConnect.Tests
                         var c = listener.GetContext();
                         Interlocked.Increment(ref requests);
                         c.Response.StatusCode = Status;
-                        c.Response.Close(System.Text.Encoding.UTF8.GetBytes(Page), false);
+                        var page = System.Text.Encoding.UTF8.GetBytes(Page);
+                        c.Response.OutputStream.Write(page, 0, page.Length);
+                        c.Response.Close();
                     }
                     catch { }
                 }

@@ -113,7 +113,7 @@ namespace CefSharp.WinForms
             }
             catch (WebException ex) when (ex.Response is HttpWebResponse r)
             {
-                return (int)r.StatusCode;
+                using (r) return (int)r.StatusCode;
             }
             catch (WebException ex)
             {
