@@ -141,7 +141,7 @@ Public Class BuildTests
         For Each features In Parts(app)
             Assert.Equal(0, features.HoleFeatures.Count)
             Assert.Equal(2, features.ExtrudeFeatures.Count)
-            Assert.All(features.ExtrudeFeatures.Cast(Of ExtrudeFeature), Sub(x) Assert.Equal(PartFeatureExtentDirectionEnum.kPositiveExtentDirection, x.Direction))
+            Assert.All(features.ExtrudeFeatures.Cast(Of ExtrudeFeature), Sub(x) Assert.Equal(PartFeatureExtentDirectionEnum.kPositiveExtentDirection, x.Definition.Direction))
             Assert.Equal(2, features.SketchDrivenPatternFeatures.Count)
         Next
     End Sub

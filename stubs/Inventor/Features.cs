@@ -181,7 +181,7 @@ namespace Inventor
     public class FaceFeature : PartFeature { public double Area { get; internal set; } }
     public class FlangeFeature : PartFeature { public FlangeDefinition Definition { get; internal set; } }
     public class HoleFeature : PartFeature { public double Diameter { get; internal set; } public int PointCount { get; internal set; } }
-    public class ExtrudeFeature : PartFeature { public PartFeatureExtentDirectionEnum Direction { get; internal set; } }
+    public class ExtrudeFeature : PartFeature { public ExtrudeDefinition Definition { get; internal set; } }
     public class SketchDrivenPatternFeature : PartFeature { public int ElementCount { get; internal set; } public List<object> ParentFeatures { get; internal set; } }
     public class CornerFeature : PartFeature { public CornerDefinition Definition { get; internal set; } }
     public class CornerRoundFeature : PartFeature { public CornerRoundDefinition Definition { get; internal set; } }
@@ -319,7 +319,7 @@ namespace Inventor
         internal Profile Profile;
         public PartFeatureOperationEnum Operation { get; internal set; }
         public double Distance { get; private set; }
-        internal PartFeatureExtentDirectionEnum Direction;
+        public PartFeatureExtentDirectionEnum Direction { get; private set; }
         public void SetDistanceExtent(object distance, PartFeatureExtentDirectionEnum direction) { Distance = Convert.ToDouble(distance); Direction = direction; }
     }
 
@@ -329,7 +329,7 @@ namespace Inventor
         public ExtrudeDefinition CreateExtrudeDefinition(Profile profile, PartFeatureOperationEnum operation) => new ExtrudeDefinition { Profile = profile, Operation = operation };
         public ExtrudeFeature Add(ExtrudeDefinition d)
         {
-            var x = F.Add(new ExtrudeFeature { Direction = d.Direction, Values = $"{d.Operation}, {d.Profile.Loops().Count} loop(s), distance {d.Distance:0.##}, {d.Direction}" });
+            var x = F.Add(new ExtrudeFeature { Definition = d, Values = $"{d.Operation}, {d.Profile.Loops().Count} loop(s), distance {d.Distance:0.##}, {d.Direction}" });
             List.Add(x);
             return x;
         }
