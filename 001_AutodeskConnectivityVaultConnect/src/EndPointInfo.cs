@@ -26,7 +26,7 @@ namespace Autodesk.Connectivity.VaultConnect
         public EndPointInfo(EndPointType endPointType)
         {
             EndPointType = endPointType;
-            InitializeEnvironementInfo();
+            InitializeEnvironmentInfo();
 
         }
 
@@ -34,7 +34,7 @@ namespace Autodesk.Connectivity.VaultConnect
         /// Runs the switch before reading app settings so a configured value wins over the built-in
         /// address; an empty or missing setting keeps the built-in one.
         /// </summary>
-        private void InitializeEnvironementInfo()
+        private void InitializeEnvironmentInfo()
         {
             switch (EndPointType)
             {

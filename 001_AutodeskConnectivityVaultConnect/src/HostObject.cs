@@ -3,6 +3,7 @@ using Autodesk.DataManagement.Client.Framework.Forms;
 using CefSharp;
 using Connectivity.Common;
 using Connectivity.Common.Vault;
+using Connectivity.Common.Vault.Interfaces.ShareView;
 using System;
 using System.Diagnostics;
 
@@ -94,25 +95,25 @@ namespace Autodesk.Connectivity.VaultConnect
                 {
                     switch (m_proxy.GetServiceEntitlement())
                     {
-                        case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.Enabled:
+                        case ServiceEntitlement.Enabled:
                             m_entitlementStatus = EntitlementStatus.Entitled;
                             break;
-                        case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.OutOfTrial:
+                        case ServiceEntitlement.OutOfTrial:
                             // Out of trial means NotAssignedAccess for a subscriber and NonSubscriber
                             // otherwise.
                             m_entitlementStatus = LicenseManager.Instance.IsSubscriber() ? EntitlementStatus.NotAssignedAccess : EntitlementStatus.NonSubscriber;
                             break;
-                        case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.Unavailable:
+                        case ServiceEntitlement.Unavailable:
                             m_hostControl.ReloadSharedViews(false);
                             return;
-                        case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.NoNetwork:
-                            m_hostControl.DisplayError(global::Connectivity.Common.Vault.Interfaces.ShareView.SharedViewsErrorType.NetworkNotAvailable);
+                        case ServiceEntitlement.NoNetwork:
+                            m_hostControl.DisplayError(SharedViewsErrorType.NetworkNotAvailable);
                             return;
-                        case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.UploadNotAvailable:
-                            m_hostControl.DisplayError(global::Connectivity.Common.Vault.Interfaces.ShareView.SharedViewsErrorType.UnknownError);
+                        case ServiceEntitlement.UploadNotAvailable:
+                            m_hostControl.DisplayError(SharedViewsErrorType.UnknownError);
                             return;
-                        case global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.DownloadNotAvailable:
-                            m_hostControl.DisplayError(global::Connectivity.Common.Vault.Interfaces.ShareView.SharedViewsErrorType.UnknownError);
+                        case ServiceEntitlement.DownloadNotAvailable:
+                            m_hostControl.DisplayError(SharedViewsErrorType.UnknownError);
                             return;
 
                     }

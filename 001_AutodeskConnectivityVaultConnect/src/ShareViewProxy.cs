@@ -6,6 +6,7 @@ using CefSharp;
 using CefSharp.WinForms;
 using Connectivity.Common;
 using Connectivity.Common.Vault;
+using Connectivity.Common.Vault.Interfaces.ShareView;
 using System;
 using System.Configuration;
 using System.Globalization;
@@ -21,7 +22,7 @@ namespace Autodesk.Connectivity.VaultConnect
     /// Bridges the host application and the embedded shared-views panel: sign-in, entitlement, and
     /// a single upload session driven through page script.
     /// </summary>
-    public class ShareViewProxy : global::Connectivity.Common.Vault.Interfaces.ShareView.IShareViewProxy
+    public class ShareViewProxy : IShareViewProxy
     {
         public static readonly string SharedViews_FeatureId = "svc0000086";
         private EndPointType m_endPointType;
@@ -165,28 +166,27 @@ namespace Autodesk.Connectivity.VaultConnect
             OnLog?.Invoke(operationName, msg, isError);
         }
         
-        public global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement GetServiceEntitlement()
+        public ServiceEntitlement GetServiceEntitlement()
         {
             Log("LicenseManager.GetServiceEntitlement", null);
 
             //Check if the user can even sign in.
             if (!SSOLogin())
             {
-                return global::Connectivity.Common.Vault.Interfaces.ShareView.ServiceEntitlement.Unavailable;
+                return ServiceEntitlement.Unavailable;
             }
-            var serviceEntitlement = LicenseManager.Instance.GetServiceEntitlement(SharedViews_FeatureId);
-            return serviceEntitlement;
+            return LicenseManager.Instance.GetServiceEntitlement(SharedViews_FeatureId);
         }
 
         /// <summary>
         /// Blocks on a modal progress dialog while the panel performs the upload, then returns
         /// whatever response the panel callbacks left in the session.
         /// </summary>
-        public global::Connectivity.Common.Vault.Interfaces.ShareView.IUploadFileResponse UploadFile(string inputFilePath)
+        public IUploadFileResponse UploadFile(string inputFilePath)
         {
             if (!SSOLogin())
             {
-                return new UploadFileResponse(global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Failed, global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.Unknown);
+                return new UploadFileResponse(StatusCode.Failed, ReasonCode.Unknown);
             }
 
             // Throws FileNotFoundException before any dialog is shown if the path does not exist.
@@ -225,12 +225,12 @@ namespace Autodesk.Connectivity.VaultConnect
             m_sharedViewsControl?.ReloadSharedViews(false);
         }
 
-        public void DisplayErrorInSharedViewsPanel(global::Connectivity.Common.Vault.Interfaces.ShareView.SharedViewsErrorType errorType)
+        public void DisplayErrorInSharedViewsPanel(SharedViewsErrorType errorType)
         {
             m_sharedViewsControl?.DisplayError(errorType);
         }
         public event EventHandler OnSSOLogin;
-        public event global::Connectivity.Common.Vault.Interfaces.ShareView.LogHandler OnLog;
+        public event LogHandler OnLog;
 
         /// <summary>
         /// Runs on the dialog's worker thread. It starts the upload in the panel, then polls every
@@ -247,15 +247,15 @@ namespace Autodesk.Connectivity.VaultConnect
                 // and the response is set from the exception type.
                 var sharedViewBrowser = m_sharedViewsControl.GetSharedViewsBrowser();
                 
-                string FileNameFormat = "https://sharedview/" + Uri.EscapeDataString(sessionData.FileName);
+                string fileUrl = SharedViewsActivityControl.URL_PREFIX + Uri.EscapeDataString(sessionData.FileName);
                 // The address escapes the file name, which the request handler unescapes. File
                 // name and address are escaped again because they are embedded in
                 // single-quoted script literals; the upload id is a hex GUID and the size a
                 // number, so neither needs escaping.
-                string uploadFileString = $"startUpload('{sessionData.UploadId}', '{EscapeForScript(sessionData.FileName)}', '{EscapeForScript(sessionData.FileName)}', '{sessionData.FileSize}', '{EscapeForScript(FileNameFormat)}')";
+                string uploadFileString = $"startUpload('{sessionData.UploadId}', '{EscapeForScript(sessionData.FileName)}', '{EscapeForScript(sessionData.FileName)}', '{sessionData.FileSize}', '{EscapeForScript(fileUrl)}')";
 
                 sessionData.m_UploadFileResponse =
-                    new UploadFileResponse(global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.InProgress, global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.Unknown);
+                    new UploadFileResponse(StatusCode.InProgress, ReasonCode.Unknown);
                 sharedViewBrowser.ExecuteScriptAsync(uploadFileString);
             }
             catch (Exception ex)
@@ -266,7 +266,7 @@ namespace Autodesk.Connectivity.VaultConnect
                 Log("UploadFileToSimpleShare", ex.Message, true);
             }
 
-            while (sessionData.m_UploadFileResponse.Status == global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.InProgress)
+            while (sessionData.m_UploadFileResponse.Status == StatusCode.InProgress)
             {
                 if (sessionData.m_ProgressReporter.CancellationPending)
                 {
@@ -297,7 +297,7 @@ namespace Autodesk.Connectivity.VaultConnect
             m_UploadSessionData.m_ProgressReporter.ReportProgress(percentUpload, m_UploadSessionData.m_ProgressReporter.DialogTitle, m_UploadSessionData.m_ProgressReporter.Text1, m_UploadSessionData.m_ProgressReporter.Text2, string.Format(Resource.ShareViewPercentageProcessed, percentUpload));
         }
 
-        private string ComposeThumbnailURl(string baseThumbnailUrl, string viewableID)
+        private string ComposeThumbnailUrl(string baseThumbnailUrl, string viewableID)
         {
             return baseThumbnailUrl + viewableID + "/thumbnail";      
         }
@@ -311,7 +311,7 @@ namespace Autodesk.Connectivity.VaultConnect
             {
                 return;
             }
-            global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode upLoadStatusCode = global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Pending;
+            StatusCode uploadStatusCode = StatusCode.Pending;
             if(sharedViewsBrowser != null)
             {
                 (m_UploadSessionData.m_ProgressReporter as CommonProgressDlg).AllowCancel = false;
@@ -319,13 +319,13 @@ namespace Autodesk.Connectivity.VaultConnect
            
             if ("SUCCESS".Equals(status))
             {
-                upLoadStatusCode = global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Succeeded;
+                uploadStatusCode = StatusCode.Succeeded;
             }
 
             // The viewable id is the last path segment of the viewer link, e.g. ".../abc123" gives
             // base + "abc123/thumbnail". Without a link there is no thumbnail.
-            string thumbnailUrl = viewerLink == null ? null : ComposeThumbnailURl(m_epInfo.BaseThumbnailURI.OriginalString, viewerLink.Substring(viewerLink.LastIndexOf('/') + 1));
-            m_UploadSessionData.m_UploadFileResponse = new UploadFileResponse(upLoadStatusCode, this.ErrorCodeToReasonCode(errorCode), uploadId, thumbnailUrl, viewerLink); 
+            string thumbnailUrl = viewerLink == null ? null : ComposeThumbnailUrl(m_epInfo.BaseThumbnailURI.OriginalString, viewerLink.Substring(viewerLink.LastIndexOf('/') + 1));
+            m_UploadSessionData.m_UploadFileResponse = new UploadFileResponse(uploadStatusCode, this.ErrorCodeToReasonCode(errorCode), uploadId, thumbnailUrl, viewerLink); 
         }
 
 
@@ -333,34 +333,34 @@ namespace Autodesk.Connectivity.VaultConnect
         /// Maps the panel's numeric error codes to reason codes; any other value, including
         /// negatives, stays Unknown.
         /// </summary>
-        internal global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode ErrorCodeToReasonCode(int errorCode)
+        internal ReasonCode ErrorCodeToReasonCode(int errorCode)
         {
-            global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.Unknown;
+            ReasonCode reasonCode = ReasonCode.Unknown;
             switch (errorCode)
             {
                 case 0:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadBadRequest;
+                    reasonCode = ReasonCode.UploadBadRequest;
                     break;
                 case 1:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadForbidden;
+                    reasonCode = ReasonCode.UploadForbidden;
                     break;
                 case 2:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadUnsupportedMediaType;
+                    reasonCode = ReasonCode.UploadUnsupportedMediaType;
                     break;
                 case 3:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadInternalServerError;
+                    reasonCode = ReasonCode.UploadInternalServerError;
                     break;
                 case 4:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadBadGateway;
+                    reasonCode = ReasonCode.UploadBadGateway;
                     break;
                 case 5:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadServiceUnavailable;
+                    reasonCode = ReasonCode.UploadServiceUnavailable;
                     break;
                 case 6:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadGatewayTimeout;
+                    reasonCode = ReasonCode.UploadGatewayTimeout;
                     break;
                 case 7:
-                    reasonCode = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.UploadVersionNotsupported;
+                    reasonCode = ReasonCode.UploadVersionNotsupported;
                     break;
             }
 
@@ -374,10 +374,10 @@ namespace Autodesk.Connectivity.VaultConnect
         internal void CancelUploadFile(UploadSessionData sessionData)
         {
             var sharedViewsBrowser = m_sharedViewsControl.GetSharedViewsBrowser();
-            String cancelUploadStr = string.Format("window.cancelUpload('{0}')", sessionData.UploadId);
+            String cancelUploadStr = string.Format(UploadSessionData.CancelUploadFormat, sessionData.UploadId);
             sharedViewsBrowser.ExecuteScriptAsync(cancelUploadStr);
 
-            sessionData.m_UploadFileResponse.Status = global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Failed;
+            sessionData.m_UploadFileResponse.Status = StatusCode.Failed;
         }
 
         internal void InitializeSSOService(LoginStatusNotifier loginStatusChangedDelegate)
@@ -454,14 +454,14 @@ namespace Autodesk.Connectivity.VaultConnect
             public string FilePathRoot { get; }
         }
 
-        public class UploadFileResponse : global::Connectivity.Common.Vault.Interfaces.ShareView.IUploadFileResponse
+        public class UploadFileResponse : IUploadFileResponse
         {
             System.Net.HttpStatusCode m_httpStatusCode;
             readonly string m_UploadedFileURL;
             readonly string m_UploadedFileID;
             readonly string m_UploadedFileThumbnailURL;
 
-            public UploadFileResponse(global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode status, global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode reason, string id, string thumbnailUrl, string url)
+            public UploadFileResponse(StatusCode status, ReasonCode reason, string id, string thumbnailUrl, string url)
             {
                 Status = status;
                 Reason = reason;
@@ -470,7 +470,7 @@ namespace Autodesk.Connectivity.VaultConnect
                 m_UploadedFileThumbnailURL = thumbnailUrl;
                 m_UploadedFileURL = url;
             }
-            public UploadFileResponse(global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode status = global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Pending, global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode reason = global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.Unknown)
+            public UploadFileResponse(StatusCode status = StatusCode.Pending, ReasonCode reason = ReasonCode.Unknown)
             {
                 Status = status;
                 Reason = reason;
@@ -482,12 +482,12 @@ namespace Autodesk.Connectivity.VaultConnect
             /// Pending.
             /// </summary>
             public UploadFileResponse(Type exceptionType) :
-                 this(exceptionType == typeof(TaskCanceledException) ? global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Failed : global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode.Pending,
-                     global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode.Unknown)
+                 this(exceptionType == typeof(TaskCanceledException) ? StatusCode.Failed : StatusCode.Pending,
+                     ReasonCode.Unknown)
             {
             }
-            public global::Connectivity.Common.Vault.Interfaces.ShareView.StatusCode Status { get; set; }
-            public global::Connectivity.Common.Vault.Interfaces.ShareView.ReasonCode Reason { get; set; }
+            public StatusCode Status { get; set; }
+            public ReasonCode Reason { get; set; }
             public HttpStatusCode HttpResponseCode { get => m_httpStatusCode; set => m_httpStatusCode = value; }
             public string UploadedFileURL { get => m_UploadedFileURL; }
             public string UploadedFileID { get => m_UploadedFileID; }

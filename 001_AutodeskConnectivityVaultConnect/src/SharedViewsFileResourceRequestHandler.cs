@@ -66,10 +66,10 @@ namespace Autodesk.Connectivity.VaultConnect
 
 				var fileExtension = Path.GetExtension(targetFullPath);
 				// The MIME type comes from the extension, so ".png" gets CEF's type for PNG files.
-				var mineType = Cef.GetMimeType(fileExtension);
+				var mimeType = Cef.GetMimeType(fileExtension);
 
-				// Create IResourceHandler as we can specify Mine Type and Stream.
-				return ResourceHandler.FromFilePath(targetFullPath, mineType, true);
+				// Create IResourceHandler as we can specify MIME Type and Stream.
+				return ResourceHandler.FromFilePath(targetFullPath, mimeType, true);
 			}
 			catch
 			{
