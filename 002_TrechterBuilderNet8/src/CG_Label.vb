@@ -13,11 +13,8 @@ Public Class CG_Label
                     ByVal AnchorPoint As Inventor.Point,
                     ByVal R As Integer, ByVal G As Integer, ByVal B As Integer)
 
-        Dim ctn_timer As String = strTag
-        Dim ctn_type As String = strTag
-
         With CType(oDoc.ComponentDefinition, ComponentDefinition)
-            oClientGraphics = .ClientGraphicsCollection.Add(ctn_timer)
+            oClientGraphics = .ClientGraphicsCollection.Add(strTag)
         End With
 
         Dim oNode As GraphicsNode

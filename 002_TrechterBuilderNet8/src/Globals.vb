@@ -132,12 +132,12 @@ Public Class Globals
         Dim oMT As MeasureTools = oApp.MeasureTools
 
         'Measure distance between the origins (point ID 0) of both faces
-        Dim P1 As Object = GetComparisionPoints(Face1)
-        Dim P2 As Object = GetComparisionPoints(Face2)
-        Dim minDistP1P21 As Double = oMT.GetMinimumDistance(P1(0), P2(0))
+        Dim P1 As Object = GetComparisonPoints(Face1)
+        Dim P2 As Object = GetComparisonPoints(Face2)
+        Dim minDistOrigins As Double = oMT.GetMinimumDistance(P1(0), P2(0))
 
         'Measure distance between the points just off both faces along their normals (point ID 1)
-        Dim minDistP1P2 As Double = oMT.GetMinimumDistance(P1(1), P2(1))
+        Dim minDistNormalPoints As Double = oMT.GetMinimumDistance(P1(1), P2(1))
 
         'Calculate original angle
         Dim angle As Double = (oMT.GetAngle(Face1, Face2) * 180) / Math.PI
@@ -149,20 +149,20 @@ Public Class Globals
         Dim intersection As ObjectsEnumerator = oLine.IntersectWithSurface(Face2.Geometry, 0.0)
 
         'Convert angle to fit face normal, origin 0 degrees. 
-        If minDistP1P21 > minDistP1P2 And intersection IsNot Nothing Then
+        If minDistOrigins > minDistNormalPoints And intersection IsNot Nothing Then
             'Don't do ANYTHING
-        ElseIf minDistP1P21 > minDistP1P2 And intersection Is Nothing Then
+        ElseIf minDistOrigins > minDistNormalPoints And intersection Is Nothing Then
             angle = 180 - angle
-        ElseIf minDistP1P21 < minDistP1P2 And intersection IsNot Nothing Then
+        ElseIf minDistOrigins < minDistNormalPoints And intersection IsNot Nothing Then
             angle = 180 + angle
-        ElseIf minDistP1P21 < minDistP1P2 And intersection Is Nothing Then
+        ElseIf minDistOrigins < minDistNormalPoints And intersection Is Nothing Then
             angle = 360 - angle
         End If
 
         Return angle
     End Function
 
-    Public Shared Function GetComparisionPoints(Face As Face)
+    Public Shared Function GetComparisonPoints(Face As Face)
 
         Dim oTG As Inventor.TransientGeometry = oApp.TransientGeometry
         ' P2 sits a tiny step along the normal to tell whether the normals converge, and P3 sits
@@ -210,7 +210,6 @@ Public Class Globals
             If CalcResult1 < CalcResult2 Then
                 HoleQTY = CalcResult1
                 HoleHOH = HolePatternCalc1 / (CalcResult1 - 1)
-                HoleHOH = HolePatternCalc1 / (CalcResult1 - 1)
             Else
                 HoleQTY = CalcResult2
                 HoleHOH = HolePatternCalc2 / (CalcResult2 - 1)
@@ -225,7 +224,7 @@ Public Class Globals
 
     Public Shared Sub CreateHolePattern(oSketch As PlanarSketch, boolPositive As Boolean, slotted As Boolean)
 
-        Dim HoleName As HoleFeature = Nothing
+        Dim oHoleFeature As HoleFeature = Nothing
         Dim count As Integer = 0
         Dim ExtrudeFeat As ExtrudeFeature = Nothing
         Dim oProfile As Profile = Nothing
@@ -243,7 +242,7 @@ Public Class Globals
                     Dim col As ObjectCollection = oApp.TransientObjects.CreateObjectCollection
                     col.Add(oPoint)
                     Dim oHoleDef As SketchHolePlacementDefinition = oDoc.ComponentDefinition.Features.HoleFeatures.CreateSketchPlacementDefinition(col)
-                    HoleName = oDoc.ComponentDefinition.Features.HoleFeatures.AddDrilledByDistanceExtent(oHoleDef, ThicknessTable.GetGatDia(), dblThickness, oDirection, True)
+                    oHoleFeature = oDoc.ComponentDefinition.Features.HoleFeatures.AddDrilledByDistanceExtent(oHoleDef, ThicknessTable.GetGatDia(), dblThickness, oDirection, True)
                 Else
                     'Define slot in case trigger slot was found:
                     oProfile = oSketch.Profiles.AddForSolid
@@ -260,7 +259,7 @@ Public Class Globals
 
         If count > 0 Then
             Dim FeatCol As ObjectCollection = oApp.TransientObjects.CreateObjectCollection
-            If Not slotted Then FeatCol.Add(HoleName)
+            If Not slotted Then FeatCol.Add(oHoleFeature)
             If slotted Then FeatCol.Add(ExtrudeFeat)
 
             Dim oPNPS As SketchDrivenPatternFeatures = oDoc.ComponentDefinition.Features.SketchDrivenPatternFeatures
