@@ -52,36 +52,34 @@ Public Class CreateFace
         Dim oEdges As Edges = TargetVertex.Edges
         Dim dblLines As New List(Of Double)
 
-        For Each oEdG As Edge In oEdges
+        For Each oVertexEdge As Edge In oEdges
             ' Circular arc edges are read through Radius and SweepAngle.
-            If oEdG.CurveType = CurveTypeEnum.kCircularArcCurve Then
+            If oVertexEdge.CurveType = CurveTypeEnum.kCircularArcCurve Then
 
                 'angle edge recogniced
-                Dim oConnected As EdgeCollection = oEdG.TangentiallyConnectedEdges
+                Dim oConnected As EdgeCollection = oVertexEdge.TangentiallyConnectedEdges
                 For Each item In oConnected
                     ' Only an arc tangent to the edge being tested decides the result, and the
                     ' first such arc returns at once without looking at the line edges.
                     If item Is oEdge Then
                         'We find the value that describes the offset property
 
-                        Dim dblRadius As Double = oEdG.Geometry.radius
-                        Dim dblDegree As Double = oEdG.Geometry.SweepAngle
-                        Dim dblT As Double = dblThickness
+                        Dim dblRadius As Double = oVertexEdge.Geometry.radius
+                        Dim dblSweepAngle As Double = oVertexEdge.Geometry.SweepAngle
 
                         ' Arc case with thickness 0.2, radius 0.2 and a sweep of pi/2 (Math.Tan
                         ' expects radians): L1 = tan(pi/4) * 0.4 = 0.4, L2 = sqrt(0.04 + 0.16) =
                         ' 0.447, offset = 0.447 / 0.2 * 1.1 = 2.46.
-                        Dim L1 As Double = Math.Tan(dblDegree / 2) * (dblRadius + dblT)
-                        Dim L2 As Double = Math.Sqrt(dblT ^ 2 + L1 ^ 2) 'pythagoras math rule
-                        Dim dblOffset As Double = (L2 / dblT) * 1.1
-                        Return dblOffset 'exit result
+                        Dim L1 As Double = Math.Tan(dblSweepAngle / 2) * (dblRadius + dblThickness)
+                        Dim L2 As Double = Math.Sqrt(dblThickness ^ 2 + L1 ^ 2) 'pythagoras math rule
+                        Return (L2 / dblThickness) * 1.1 'exit result
 
                     End If
                 Next
 
 
-            ElseIf oEdG.CurveType = CurveTypeEnum.kLineSegmentCurve Then
-                dblLines.Add(oEdG.StartVertex.Point.DistanceTo(oEdG.StopVertex.Point))
+            ElseIf oVertexEdge.CurveType = CurveTypeEnum.kLineSegmentCurve Then
+                dblLines.Add(oVertexEdge.StartVertex.Point.DistanceTo(oVertexEdge.StopVertex.Point))
             End If
 
         Next
@@ -174,12 +172,6 @@ Public Class CreateFace
                         Dim dblLength6 As Double 'StartVertex.point.DistanceTo( Sketch.EndPoint)
                         Dim dblLength7 As Double 'StopVertex.point.DistanceTo( Sketch.StartPoint)
                         Dim dblLength8 As Double 'StopVertex.point.DistanceTo( Sketch.EndPoint)
-
-
-                        dblLength5 = 999
-                        dblLength6 = 999
-                        dblLength7 = 999
-                        dblLength8 = 999
 
                         dblLength5 = Math.Round(oEdge.StartVertex.Point.DistanceTo(SketchEntities(L).StartSketchPoint.Geometry3d), 3)
                         dblLength6 = Math.Round(oEdge.StartVertex.Point.DistanceTo(SketchEntities(L).EndSketchPoint.Geometry3d), 3)
