@@ -12,7 +12,7 @@ Public Class CreateFlanges
         'This part we group all flanges regardless the plates underneath
         Dim FlangeItems As New List(Of FlangeItem)
         For i As Integer = 0 To PlateItems.Count - 1
-            FlangeItems.AddRange(PlateItems(i).GetFlangeItems().ToList)
+            FlangeItems.AddRange(PlateItems(i).GetFlangeItems())
         Next
 
         'Flanges without base edge or with an angle of zero are marked as processed
@@ -101,10 +101,10 @@ Public Class CreateFlanges
         oFlangedef.BendOptions.BendReliefShape = CType(27908, BendReliefShapeEnum)
 
         'Add flange to model
-        Dim oPart As PartFeature = oSMF.FlangeFeatures.Add(oFlangedef)
+        Dim oFlange As PartFeature = oSMF.FlangeFeatures.Add(oFlangedef)
 
         'The Add command returns the flange feature, which is stored in the FlangeItem
-        FlangeItems(i).SetFlange(oPart)
+        FlangeItems(i).SetFlange(oFlange)
         'Clear edgecollection to prepair for the next loop
         collEdges.Clear()
 
@@ -143,7 +143,6 @@ Public Class CreateFlanges
                 'Add the hole pattern
                 Dim oDerivedEdges As New List(Of Edge)
                 oDerivedEdges.AddRange(FlangeItems(i).GetDerivedEdges())
-                Dim dblOffset As Double = Math.Abs(CDbl(FlangeItems(i).GetFlangeLength())) - Globals.ThicknessTable.GetGatAfstandFlens
                 Dim objCol As ObjectCollection = oApp.TransientObjects.CreateObjectCollection
                 Dim IsSlot As Boolean = False
 
@@ -160,19 +159,19 @@ Public Class CreateFlanges
                     If m > 0 Then oDoc.Update2(True)
 
                     'Project the entity
-                    Dim Plane As SketchEntity = sk.AddByProjectingEntity(oDerivedEdges.Item(m))
+                    Dim ProjectedEdge As SketchEntity = sk.AddByProjectingEntity(oDerivedEdges.Item(m))
 
                     'Create line construction
-                    Dim baseLine As SketchLine = Plane
+                    Dim baseLine As SketchLine = ProjectedEdge
 
                     ' objCol must hold only the current projected edge, so the previous one is
                     ' removed first.
                     If objCol.Count > 0 Then objCol.Remove(1)
 
-                    objCol.Add(Plane)
+                    objCol.Add(ProjectedEdge)
 
                     'Make Offset
-                    Dim dblGatFlensAfstand As Double = CDbl(FlangeItems(i).GetFlangeLength()) - CDbl(Globals.ThicknessTable.GetGatAfstandFlens())
+                    Dim dblGatFlensAfstand As Double = CDbl(FlangeItems(i).GetFlangeLength()) - Globals.ThicknessTable.GetGatAfstandFlens()
                     Dim Entities As SketchEntitiesEnumerator = sk.OffsetSketchEntitiesUsingDistance(objCol, dblGatFlensAfstand, True, False, True)
                     Dim Offset As SketchLine = Entities.Item(1)
 
@@ -188,19 +187,19 @@ Public Class CreateFlanges
 
                     End If
 
-                    Dim LineMP1 As SketchLine = sk.SketchLines.AddByTwoPoints(Offset.StartSketchPoint, Plane.StartSketchPoint)
-                    Dim LineMP2 As SketchLine = sk.SketchLines.AddByTwoPoints(Offset.EndSketchPoint, Plane.EndSketchPoint)
+                    Dim LineMP1 As SketchLine = sk.SketchLines.AddByTwoPoints(Offset.StartSketchPoint, ProjectedEdge.StartSketchPoint)
+                    Dim LineMP2 As SketchLine = sk.SketchLines.AddByTwoPoints(Offset.EndSketchPoint, ProjectedEdge.EndSketchPoint)
 
                     Offset.Construction = True
                     LineMP1.Construction = True
                     LineMP2.Construction = True
 
                     'Set Perpendukar constraint to line 
-                    geoConstraints.AddPerpendicular(LineMP1, Plane, True, True)
-                    geoConstraints.AddPerpendicular(LineMP2, Plane, True, True)
+                    geoConstraints.AddPerpendicular(LineMP1, ProjectedEdge, True, True)
+                    geoConstraints.AddPerpendicular(LineMP2, ProjectedEdge, True, True)
                     geoConstraints.AddParallel(Line1, Offset, True, True)
 
-                    Dim Dimension100 As DimensionConstraint = dimConstraints.AddOffset(Offset, Plane, Offset.StartSketchPoint.Geometry, False, False)
+                    dimConstraints.AddOffset(Offset, ProjectedEdge, Offset.StartSketchPoint.Geometry, False, False)
 
                     Dim Start As Point2d = Offset.StartSketchPoint.Geometry
                     Dim EndP As Point2d = Offset.EndSketchPoint.Geometry
@@ -208,9 +207,9 @@ Public Class CreateFlanges
                     Dim fullLength As Double = Math.Round(Start.DistanceTo(EndP), 2)
                     Dim HoleCount As Integer = 0
                     Dim HoleFirstPos As Double = 0
-                    Dim HoleOffset As Double = 0
+                    Dim HoleSpacing As Double = 0
 
-                    CalcHolePattern(fullLength, HoleCount, HoleOffset, HoleFirstPos)
+                    CalcHolePattern(fullLength, HoleCount, HoleSpacing, HoleFirstPos)
 
                     Dim HoleLine As LineSegment2d = oTG.CreateLineSegment2d(Start, EndP)
                     Dim HoleDir As Vector2d = HoleLine.Direction.AsVector
@@ -223,7 +222,7 @@ Public Class CreateFlanges
                     Dim HoleSketchPointFirst As SketchPoint = sk.SketchPoints.Add(HolePt, True)
                     geoConstraints.AddCoincident(HoleSketchPointFirst, Offset)
                     dimConstraints.AddTwoPointDistance(Offset.StartSketchPoint, HoleSketchPointFirst, DimensionOrientationEnum.kAlignedDim, oTG.CreatePoint2d(Offset.StartSketchPoint.Geometry.X + 1, Offset.StartSketchPoint.Geometry.Y + 1), False)
-                    Dim PatternLast, PatternFirst As SketchPoint
+                    Dim PreviousPoint, PatternPoint As SketchPoint
 
                     If IsSlot Then
 
@@ -243,18 +242,18 @@ Public Class CreateFlanges
                     End If
 
 
-                    PatternLast = HoleSketchPointFirst
-                    PatternFirst = Nothing
+                    PreviousPoint = HoleSketchPointFirst
+                    PatternPoint = Nothing
                     For n As Integer = 1 To HoleCount - 1 Step 1
                         HoleDir = HoleLine.Direction.AsVector
-                        HoleDir.ScaleBy(HoleFirstPos + (HoleOffset * n))
+                        HoleDir.ScaleBy(HoleFirstPos + (HoleSpacing * n))
                         HolePt = oTG.CreatePoint2d(Start.X + HoleDir.X, Start.Y + HoleDir.Y)
-                        If Not PatternFirst Is Nothing Then PatternLast = PatternFirst
-                        PatternFirst = sk.SketchPoints.Add(HolePt, True)
-                        geoConstraints.AddCoincident(PatternFirst, Offset)
+                        If Not PatternPoint Is Nothing Then PreviousPoint = PatternPoint
+                        PatternPoint = sk.SketchPoints.Add(HolePt, True)
+                        geoConstraints.AddCoincident(PatternPoint, Offset)
                         ' Each point is dimensioned to the one before it, so the row stays fixed
                         ' in order from the first point.
-                        dimConstraints.AddTwoPointDistance(PatternLast, PatternFirst, DimensionOrientationEnum.kAlignedDim, oTG.CreatePoint2d(PatternFirst.Geometry.X + 1, PatternFirst.Geometry.Y + 1), False)
+                        dimConstraints.AddTwoPointDistance(PreviousPoint, PatternPoint, DimensionOrientationEnum.kAlignedDim, oTG.CreatePoint2d(PatternPoint.Geometry.X + 1, PatternPoint.Geometry.Y + 1), False)
 
 
                         '+ met HoleLine.Direction.AsVector als algheel eenheid waarde met schaal coefficient verzet punt verder op rechte lijn.
