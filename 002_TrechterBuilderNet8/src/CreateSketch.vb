@@ -1,5 +1,3 @@
-Imports Microsoft.VisualBasic.ApplicationServices
-Imports Microsoft.VisualBasic.CompilerServices
 Imports Inventor
 
 Public Class CreateSketch
@@ -32,12 +30,12 @@ Public Class CreateSketch
         FlangeItem_SketchEntities(ProjectedEntities, "Projected", PlateNR)
 
         ' Create inner contour from outer to get Flange contours
-        Dim EntityDistance As Double
+        Dim ProjectedArea As Double
         Dim oProfil As Profile
         oProfil = oSketch.Profiles.AddForSolid
         ' This holds the area of the projected outline. It is compared with the area after the
         ' offset to tell which side the offset went to.
-        EntityDistance = oProfil.RegionProperties.Area
+        ProjectedArea = oProfil.RegionProperties.Area
         For Each oEntity As SketchEntity In ProjectedEntities
             ' Projected edges become construction so the next profile is built only from the
             ' offset loop.
@@ -56,7 +54,7 @@ Public Class CreateSketch
         ' A smaller profile area after the offset means the contour went to the wrong side. The
         ' offset lines are then deleted and the same chain is offset again in the opposite
         ' direction.
-        If EntityDistance > oProfil.RegionProperties.Area Then
+        If ProjectedArea > oProfil.RegionProperties.Area Then
             For i As Integer = 1 To oLines.Count
                 oLines.Item(i).Delete()
             Next
@@ -97,22 +95,22 @@ Public Class CreateSketch
 
             oObjectColl1.Clear()
             oObjectColl1.Add(ProjectedEntities(i))
-            Dim ThicknessDistance As Double = CDbl(oFlangeItems(AttribTag).GetFlangeLength) - Globals.ThicknessTable.GetGatAfstandFlens
+            Dim CenterLineDistance As Double = CDbl(oFlangeItems(AttribTag).GetFlangeLength) - Globals.ThicknessTable.GetGatAfstandFlens
 
-            oLines = oSketch.OffsetSketchEntitiesUsingDistance(oObjectColl1, ThicknessDistance, True, False, True) '<< length of line
+            oLines = oSketch.OffsetSketchEntitiesUsingDistance(oObjectColl1, CenterLineDistance, True, False, True) '<< length of line
             Dim oProjectedLine As SketchLine = ProjectedEntities(i)
             Dim oNewLine As SketchLine = oLines(1)
             ' This needs the contour entities stored before this loop, or there is no reference
             ' line.
-            Dim CenterLine As SketchLine = oFlangeItems(AttribTag).GetFlangeContourEntities(0)
+            Dim ContourLine As SketchLine = oFlangeItems(AttribTag).GetFlangeContourEntities(0)
             ' The center line has to lie between the projected edge and the flange contour. If the
             ' new line is farther from the contour than the edge is, it went outward and is redone
             ' on the other side.
-            Dim Dist1 As Double = oNewLine.Geometry.MidPoint.DistanceTo(CenterLine.Geometry.MidPoint)
-            Dim Dist2 As Double = oProjectedLine.Geometry.MidPoint.DistanceTo(CenterLine.Geometry.MidPoint)
+            Dim Dist1 As Double = oNewLine.Geometry.MidPoint.DistanceTo(ContourLine.Geometry.MidPoint)
+            Dim Dist2 As Double = oProjectedLine.Geometry.MidPoint.DistanceTo(ContourLine.Geometry.MidPoint)
             If Dist1 > Dist2 Then
                 oNewLine.Delete()
-                oLines = oSketch.OffsetSketchEntitiesUsingDistance(oObjectColl1, ThicknessDistance, False, False, True) '<< length of line
+                oLines = oSketch.OffsetSketchEntitiesUsingDistance(oObjectColl1, CenterLineDistance, False, False, True) '<< length of line
                 oNewLine = oLines(1)
             End If
             CenterLineEntities.Add(oNewLine)
@@ -163,9 +161,9 @@ Public Class CreateSketch
                 Dim P0 As Point2d = CtrSketchLines(j).EndSketchPoint.Geometry
                 Dim Dist As Double = P1.DistanceTo(P0)
                 Dim AantalGaten As Integer = 0
-                Dim EindZone As Double = 0
+                Dim HartOpHart As Double = 0
                 Dim Afstand As Double = 0
-                CalcHolePattern(Dist, AantalGaten, EindZone, Afstand)
+                CalcHolePattern(Dist, AantalGaten, HartOpHart, Afstand)
 
                 'create points along the centerline
                 Dim TG As TransientGeometry = oApp.TransientGeometry
@@ -184,10 +182,10 @@ Public Class CreateSketch
                 For k As Integer = 1 To AantalGaten - 1
                     'create all other points
                     Vect = Line.Direction.AsVector
-                    ' The first point is at Afstand from P1, and each further point is EindZone
-                    ' farther along. With Afstand 50, EindZone 100 and AantalGaten 3, points fall
+                    ' The first point is at Afstand from P1, and each further point is HartOpHart
+                    ' farther along. With Afstand 50, HartOpHart 100 and AantalGaten 3, points fall
                     ' at 50, 150 and 250.
-                    Vect.ScaleBy(Afstand + EindZone * k)
+                    Vect.ScaleBy(Afstand + HartOpHart * k)
                     PointX = TG.CreatePoint2d(P1.X + Vect.X, P1.Y + Vect.Y)
                     ' Each new point is dimensioned from the previous one, so the spacing is
                     ' chained rather than measured from the start.
