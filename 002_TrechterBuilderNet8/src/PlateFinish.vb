@@ -129,13 +129,13 @@ Public Class PlateFinish
     Public Shared Sub ProcessCornerRound(ByVal MainFlange As FlangeItem, ByVal neighbour As FlangeItem, ByVal edge As Edge, ByRef oEdges As EdgeCollection, ByRef cornerdef As CornerRoundDefinition)
         ' Each height is sin(a)·L + cos(a)·t, because sin(90 - a) = cos(a). For example, a = 90
         ' and L = 2 give 2.
-        Dim MainHoogte As Double = Math.Sin(neighbour.GetFlangeAngle * Math.PI / 180) * neighbour.GetFlangeLength + Math.Sin((90 - neighbour.GetFlangeAngle) * Math.PI / 180) * dblThickness
-        Dim NeighbourHoogte As Double = Math.Sin(MainFlange.GetFlangeAngle * Math.PI / 180) * MainFlange.GetFlangeLength + Math.Sin((90 - MainFlange.GetFlangeAngle) * Math.PI / 180) * dblThickness
+        Dim NeighbourHoogte As Double = Math.Sin(neighbour.GetFlangeAngle * Math.PI / 180) * neighbour.GetFlangeLength + Math.Sin((90 - neighbour.GetFlangeAngle) * Math.PI / 180) * dblThickness
+        Dim MainHoogte As Double = Math.Sin(MainFlange.GetFlangeAngle * Math.PI / 180) * MainFlange.GetFlangeLength + Math.Sin((90 - MainFlange.GetFlangeAngle) * Math.PI / 180) * dblThickness
         Dim dblDistance As Double = oApp.MeasureTools.GetMinimumDistance(neighbour.GetTopFace, edge)
 
         ' The edge is rounded only when the height from MainFlange's values exceeds the height
         ' from the neighbour's values.
-        If NeighbourHoogte > MainHoogte Then
+        If MainHoogte > NeighbourHoogte Then
 
             Dim HalfAngle As Double = (360 - CalculateAngle(edge.Faces(1), edge.Faces(2))) / 2
 

@@ -644,8 +644,6 @@ Public Class TrechterMain
         Next
     End Sub
     Public Sub ShowGraphics(ObjTagList As Dictionary(Of Object, String))
-        Dim oCompDef As Inventor.ComponentDefinition = SkeletonDoc.ComponentDefinition
-        Dim oCGCol As Inventor.ClientGraphicsCollection = oCompDef.ClientGraphicsCollection
         For Each i As KeyValuePair(Of Object, String) In ObjTagList
             If i.Value = "" Then
                 Continue For
