@@ -57,7 +57,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			}
 			catch (Exception ex)
 			{
-				Library.ShowError(ex, (string)null);
+				Library.ShowError(ex);
 			}
 		}
 
@@ -75,7 +75,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			}
 			catch (Exception ex)
 			{
-				Library.ShowError(ex, (string)null);
+				Library.ShowError(ex);
 			}
 		}
 
@@ -197,7 +197,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			}
 			catch (Exception ex)
 			{
-				Library.ShowError(ex, (string)null);
+				Library.ShowError(ex);
 			}
 		}
 
@@ -245,7 +245,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			}
 			catch (Exception ex)
 			{
-				Library.ShowError(ex, (string)null);
+				Library.ShowError(ex);
 			}
 		}
 
@@ -274,7 +274,7 @@ namespace Autodesk.Connectivity.VaultConnect
 			}
 			catch (Exception ex)
 			{
-				Library.ShowError(ex, (string)null);
+				Library.ShowError(ex);
 			}
 		}
 
