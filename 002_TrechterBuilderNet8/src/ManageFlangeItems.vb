@@ -212,7 +212,6 @@ Public Class ManageFlangeItems
         ' tried only when its base edge lies at 0° to the third work plane after rounding to 2
         ' decimals.
         For i As Integer = 0 To PlateItems.Count - 1
-            Dim oPlateItem As PlateItem = PlateItems(i)
             Dim oFlangeItems As List(Of FlangeItem) = PlateItems(i).GetFlangeItems
             For f As Integer = 0 To oFlangeItems.Count - 1
                 If oFlangeItems(f).IsTaggedAsJoined Then
